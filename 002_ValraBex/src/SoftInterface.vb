@@ -557,6 +557,7 @@ Public Class SoftInterface
             Case Helper.MyFormsFocuses.CDGrabber : Return "CDGrabber"
             Case Helper.MyFormsFocuses.Recorder : Return "Recorder"
             Case Helper.MyFormsFocuses.VisualEditor : Return "VisualEditor"
+            Case Helper.MyFormsFocuses.Predictions : Return "Predictions"
             Case Helper.MyFormsFocuses.Tagger : Return "Tagger"
             Case Helper.MyFormsFocuses.CDCataloger : Return "CDCatalog"
             Case Helper.MyFormsFocuses.PhotoAlbums : Return "PhotoAlbums"
