@@ -153,6 +153,8 @@ Public Class ScannerCD
             nExtended = cdEntry.ExtendedData
             Dim CDFiles() As String
             CDFiles = IO.Directory.GetFileSystemEntries(UCase(DriveLetter) & ":\")
+            ' Linux lists a folder in no set order; the drive's root comes sorted on Windows.
+            Array.Sort(CDFiles, StringComparer.Ordinal)
             Dim TracksTime() As String
             TracksTime = Split(Czasy, "*")
 
