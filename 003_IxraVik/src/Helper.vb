@@ -18,7 +18,13 @@ Public Class Helper
         Done = 12
         Cancel = 13
         Dane = 20
+        IDEzdarzenie = 21
     End Enum
+
+    ''' <summary>
+    ''' SIData1 of an IDEzdarzenie event: the player could not render the file.
+    ''' </summary>
+    Public Const IDEv_AudioRenderError As Short = 1
 
     Enum AudioFileTypesEnum
         CDA = 0

@@ -78,19 +78,19 @@ Public Class MediaController
                 Case "PlaylistManager"
                     PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.PlaylistManager
                 Case "EasyEditor"
-                    PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.EasyEditor
+                    PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.EasyPlaylistEditor
                 Case "SimpleScheduler"
-                    PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.SimpleScheduler
+                    PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.PlaybackScheduler
                 Case "WeeklyScheduler"
                     PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.WeeklyScheduler
                 Case "BookScheduler"
-                    PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.BookScheduler
+                    PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.Bookmarks
                 Case "MediaPlayer"
                     PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.MediaPlayer
                 Case "PlaylistDatabase"
                     PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.PlaylistDatabase
                 Case "MediaScan"
-                    PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.MediaScan
+                    PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.MediaScanner
                 Case "SmallPlayer"
                     PLAYSTATE.ControlFocus = ValraBex.Helper.MyFormsFocuses.SmallPlayer
                 ' Visual Basic cases do not fall through, so "VideoPlayer" matches here and leaves

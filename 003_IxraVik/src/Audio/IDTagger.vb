@@ -64,6 +64,12 @@ Public Class IDTagger
     Public Shared TagsData As Tags
 
     ''' <summary>
+    ''' The ID3v1 fields MP3.GetID3v1Tag read last, each at the index of its name in
+    ''' MP3.TAGNamesMP3; Nothing when the file had no ID3v1 tag.
+    ''' </summary>
+    Public Shared TAGData() As String
+
+    ''' <summary>
     ''' A genre's number is its zero-based position in this list, so inserting, removing or
     ''' reordering names changes the number of every later genre.
     ''' </summary>
@@ -127,7 +133,7 @@ Public Class IDTagger
     End Function
     Public Shared Sub ResetTags()
         On Error Resume Next
-
+        TagsData = New Tags
     End Sub
     Public Shared Function ParseArtistTitle(ByVal MediaFileName As String) As TagV1Struct
         On Error Resume Next

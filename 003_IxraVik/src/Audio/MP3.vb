@@ -273,13 +273,83 @@ Public Class MP3
 
 
 
+    ''' <summary>
+    ''' Reads the ID3v2 tag into IDTagger.TagsData.V2: its text frames, lyrics (USLT) and pictures
+    ''' (APIC), all of which go to ArtistPictures; AlbumCoverSmall is the front cover, else the
+    ''' first picture. ID3v2Version becomes the tag's version, or -1 when there is no tag.
+    ''' </summary>
     Public Sub GetID3v2Tag(ByVal FileName As String, ByVal EraseTagData As Boolean)
-
+        On Error Resume Next
+        If EraseTagData Then IDTagger.TagsData.V2 = New IDTagger.TagV2Struct
+        Properties.HeadInfo.ID3v2Version = -1
+        Using File As TagLib.File = TagLib.File.Create(FileName, "audio/mpeg", TagLib.ReadStyle.None)
+            Dim Tag As TagLib.Id3v2.Tag = CType(File.GetTag(TagLib.TagTypes.Id3v2, False), TagLib.Id3v2.Tag)
+            If Tag Is Nothing Then Exit Sub
+            Properties.HeadInfo.ID3v2Version = Tag.Version
+            With IDTagger.TagsData.V2
+                .Present = True
+                .Title = Tag.Title
+                .Artist = Tag.JoinedPerformers
+                .Album = Tag.Album
+                .Year = If(Tag.Year > 0, CStr(Tag.Year), "")
+                .Comment = Tag.Comment
+                .Track = CByte(Tag.Track)
+                .Lyrics = Tag.Lyrics
+                .Composer = Tag.JoinedComposers
+                .Copyright = Tag.Copyright
+                .URL = String.Join("", Tag.GetFrames(Of TagLib.Id3v2.UrlLinkFrame)().Take(1).SelectMany(Function(Frame) Frame.Text))
+                .Encoded_By = TextFrame(Tag, "TENC")
+                .Original_Artist = TextFrame(Tag, "TOPE")
+                .Original_Album = TextFrame(Tag, "TOAL")
+                .Original_Year = TextFrame(Tag, If(Tag.Version = 4, "TDOR", "TORY"))
+                .ArtistPictures = Tag.Pictures.Select(Function(Picture) Helper.BytesToImg(Picture.Data.Data)).ToArray()
+                Dim Front As Integer = Array.FindIndex(Tag.Pictures, Function(Picture) Picture.Type = TagLib.PictureType.FrontCover)
+                .AlbumCoverSmall = .ArtistPictures(Math.Max(Front, 0))
+                .Genre = New IDTagger().GetGenreByte(Tag.FirstGenre)
+            End With
+        End Using
     End Sub
 
+    Private Shared Function TextFrame(ByVal Tag As TagLib.Id3v2.Tag, ByVal Id As String) As String
+        Return String.Join("", Tag.GetFrames(Of TagLib.Id3v2.TextInformationFrame)(TagLib.ByteVector.FromString(Id, TagLib.StringType.Latin1)).Take(1).SelectMany(Function(Frame) Frame.Text))
+    End Function
+
+    ''' <summary>
+    ''' Writes IDTagger.TagsData.V2 as the file's ID3v2 tag. Its pictures become ArtistPictures,
+    ''' AlbumCoverSmall among them as the front cover.
+    ''' </summary>
     Public Sub SetID3v2Tag(ByVal FileName As String)
-
+        Using File As TagLib.File = TagLib.File.Create(FileName, "audio/mpeg", TagLib.ReadStyle.None)
+            Dim Tag As TagLib.Id3v2.Tag = CType(File.GetTag(TagLib.TagTypes.Id3v2, True), TagLib.Id3v2.Tag)
+            With IDTagger.TagsData.V2
+                Tag.Title = .Title
+                Tag.Performers = If(.Artist > "", {.Artist}, {})
+                Tag.Album = .Album
+                Tag.Year = CUInt(Val(.Year))
+                Tag.Comment = .Comment
+                Tag.Genres = If(.Genre < New IDTagger().genres.Length, {New IDTagger().genres(.Genre)}, {})
+                Tag.Track = .Track
+                Tag.Lyrics = .Lyrics
+                Tag.Composers = If(.Composer > "", {.Composer}, {})
+                Tag.Copyright = .Copyright
+                Tag.SetTextFrame("TENC", .Encoded_By)
+                Tag.SetTextFrame("TOPE", .Original_Artist)
+                Tag.SetTextFrame("TOAL", .Original_Album)
+                Tag.SetTextFrame(If(Tag.Version = 4, "TDOR", "TORY"), .Original_Year)
+                Tag.RemoveFrames("WXXX")
+                If .URL > "" Then Tag.AddFrame(New TagLib.Id3v2.UserUrlLinkFrame("") With {.Text = {IDTagger.TagsData.V2.URL}})
+                Tag.Pictures = If(.ArtistPictures, {}).Where(Function(Image) Image IsNot Nothing).Select(AddressOf ToPicture).ToArray()
+            End With
+            File.Save()
+        End Using
     End Sub
+
+    Private Shared Function ToPicture(ByVal Image As Drawing.Image) As TagLib.IPicture
+        Dim Png As New IO.MemoryStream
+        Image.Save(Png, Drawing.Imaging.ImageFormat.Png)
+        Return New TagLib.Picture(New TagLib.ByteVector(Png.ToArray())) With {.MimeType = "image/png",
+            .Type = If(Image Is IDTagger.TagsData.V2.AlbumCoverSmall, TagLib.PictureType.FrontCover, TagLib.PictureType.Artist)}
+    End Function
 
     ''' <summary>
     ''' The tag is the last 128 bytes: "TAG" 3, title 30, artist 30, album 30, year 4, comment 30,
@@ -349,7 +419,8 @@ Public Class MP3
     End Sub
 
     ''' <summary>
-    ''' Writes the marker over an existing tag's start, or else at the end of the file.
+    ''' Writes the whole tag of IDTagger.TagsData.V1 over an existing tag, or else at the end of
+    ''' the file.
     ''' </summary>
     Public Sub SetID3v1Tag(ByVal FileName As String)
         Dim fs As New System.IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
@@ -366,11 +437,36 @@ Public Class MP3
             fs.Seek(0, IO.SeekOrigin.End)
         End If
         Dim zzw As New System.IO.BinaryWriter(fs)
-        zzw.Write("TAG".ToCharArray)
+        zzw.Write(ID3v1Bytes())
         zzw.Flush()
         zzw.Close()
         zzr.Close()
     End Sub
+
+    ''' <summary>
+    ''' The 128 bytes of the ID3v1 tag of IDTagger.TagsData.V1: "TAG", title, artist and album of 30
+    ''' bytes, year of 4, then with a track ID3v1.1's 28-byte comment, a zero and the track, else a
+    ''' 30-byte comment, and the genre byte.
+    ''' </summary>
+    Private Function ID3v1Bytes() As Byte()
+        Dim Tag(127) As Byte
+        Dim Put As Action(Of String, Integer, Integer) = Sub(Text, Offset, Length) System.Text.Encoding.GetEncoding(28591).GetBytes(Left(If(Text, ""), Length)).CopyTo(Tag, Offset)
+        With IDTagger.TagsData.V1
+            Put("TAG", 0, 3)
+            Put(.Title, 3, 30)
+            Put(.Artist, 33, 30)
+            Put(.Album, 63, 30)
+            Put(.Year, 93, 4)
+            If .Track > 0 Then
+                Put(.Comment, 97, 28)
+                Tag(126) = .Track
+            Else
+                Put(.Comment, 97, 30)
+            End If
+            Tag(127) = .Genre
+        End With
+        Return Tag
+    End Function
 
     ''' <summary>
     ''' A positive Dlugosc decodes that many bytes from SkadStart; zero or less decodes all of Byty.

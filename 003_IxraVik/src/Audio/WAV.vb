@@ -23,14 +23,43 @@ Public Class WAV
         ' the loop.
         If Not IsNothing(RH.ID3Items) Then
             For Each I As RIFFHeader.ID3Item In RH.ID3Items
+                SetV2Item(I.FriendlyName, I.Data)
             Next
         End If
 
         If Not IsNothing(RH.InfoItems) Then
             For Each I As RIFFHeader.InfoItem In RH.InfoItems
+                SetV2Item(I.FriendlyName, I.Data)
             Next
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Puts a tag item into IDTagger.TagsData.V2 by its friendly name; a name V2 has no field for is
+    ''' skipped.
+    ''' </summary>
+    Private Shared Sub SetV2Item(ByVal FriendlyName As String, ByVal Data As String)
+        On Error Resume Next
+        With IDTagger.TagsData.V2
+            .Present = True
+            Select Case FriendlyName
+                Case "Title" : .Title = Data
+                Case "Artist" : .Artist = Data
+                Case "Album" : .Album = Data
+                Case "Year" : .Year = Data
+                Case "Comment" : .Comment = Data
+                Case "Track" : .Track = CByte(Val(Data))
+                Case "Composer" : .Composer = Data
+                Case "Copyright", "Copyright message" : .Copyright = Data
+                Case "URL" : .URL = Data
+                Case "Encoded by" : .Encoded_By = Data
+                Case "Original artist" : .Original_Artist = Data
+                Case "Original album" : .Original_Album = Data
+                Case "Original release year" : .Original_Year = Data
+                Case "Genre" : .Genre = New IDTagger().GetGenreByte(Data)
+            End Select
+        End With
     End Sub
 
     Public Sub SetWAVTag(ByVal FileName As String)

@@ -83,7 +83,7 @@ Public Class Flash
             Dim fixed_point_number As Byte = GetNextByte()
             Dim fixed_point_6bit_number As Byte = GetNextByte()
 
-            MediaInformation.VID.FrameRate = (fixed_point_6bit_number + (fixed_point_number / 100))
+            DataInformation.MediaInformation.VID.FrameRate = (fixed_point_6bit_number + (fixed_point_number / 100))
 
         End Sub
 
@@ -94,7 +94,7 @@ Public Class Flash
                 ' A little-endian 16-bit count, so 2C 01 gives 300.
                 fvalue += (CInt(GetNextByte()) << (8 * i))
             Next
-            MediaInformation.VID.FrameCount = fvalue
+            DataInformation.MediaInformation.VID.FrameCount = fvalue
 
         End Sub
         Private Sub ReadFileLength()
@@ -116,6 +116,19 @@ Public Class Flash
     End Class
 
     Private Class FLVMetaDataReader
+        ''' <summary>
+        ''' Reads the file's onMetaData through FLVHeaderReader into VID: duration in
+        ''' milliseconds, frame size and frame rate. False when the header or metadata is missing.
+        ''' </summary>
+        Public Function GetHeaderData(ByVal filename As String) As Boolean
+            Dim Header As New FLVHeaderReader
+            If Not Header.ReadFile(filename) Then Return False
+            DataInformation.MediaInformation.VID.Duration = Header.Duration * 1000
+            DataInformation.MediaInformation.VID.MediaRectangle = New Drawing.Rectangle(0, 0, Header.FrameWidth, Header.FrameHeight)
+            DataInformation.MediaInformation.VID.FrameRate = Header.FrameRate
+            Return True
+        End Function
+
         Private Function GetNextDouble(ByVal fileStream As FileStream, ByVal offset As Integer, ByVal length As Integer) As Double
             fileStream.Seek(offset, SeekOrigin.Current)
             Dim buffer(length - 1) As Byte
@@ -153,7 +166,7 @@ Public Class Flash
         On Error Resume Next
 
 
-        MediaInformation.ResetVid()
+        DataInformation.MediaInformation.ResetVid()
 
 
         Dim sRet As Boolean
@@ -168,17 +181,17 @@ Public Class Flash
         End If
 
 
-        With MediaInformation.VID
+        With DataInformation.MediaInformation.VID
             ' Duration is in milliseconds and is rounded to whole seconds, so 125400 gives
             ' "00:02:05".
-            .TimeLength = TimeSpan.FromSeconds(Math.Round(MediaInformation.VID.Duration / 1000)).ToString
+            .TimeLength = TimeSpan.FromSeconds(Math.Round(DataInformation.MediaInformation.VID.Duration / 1000)).ToString
         End With
 
 
         ' Drops the dot and upper-cases the extension, so ".flv" becomes "FLV".
         Dim tempstr As String = UCase(Path.GetExtension(vPath)).Remove(0, 1)
-        With MediaInformation.VID
-            .FormString = tempstr & " - W: " & MediaInformation.VID.MediaRectangle.Width & " H: " & MediaInformation.VID.MediaRectangle.Height & " - " & MediaInformation.VID.TimeLength
+        With DataInformation.MediaInformation.VID
+            .FormString = tempstr & " - W: " & DataInformation.MediaInformation.VID.MediaRectangle.Width & " H: " & DataInformation.MediaInformation.VID.MediaRectangle.Height & " - " & DataInformation.MediaInformation.VID.TimeLength
         End With
 
         Return sRet

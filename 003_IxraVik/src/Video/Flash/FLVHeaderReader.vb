@@ -6,7 +6,8 @@ Imports System.Math
 Imports System.BitConverter
 Imports System.Array
 
-Namespace Video.Flash
+Namespace Video
+Partial Public Class Flash
 Public Class FLVHeaderReader
     Dim SWFBinReader As SWFReader = Nothing
 
@@ -235,5 +236,6 @@ Public Class Rect
         m_yMax = swf.ReadSB(bitCount)
     End Sub
 
+End Class
 End Class
 End Namespace

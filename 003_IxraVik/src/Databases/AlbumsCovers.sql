@@ -1,0 +1,2 @@
+-- The albums' big covers.
+CREATE TABLE AlbumCovers (CoverID INTEGER PRIMARY KEY, Cover BLOB);

@@ -1,0 +1,2 @@
+-- The artists' pictures, each a source of MediaLibraryArtistPicturesSources.
+CREATE TABLE ArtistPictures (Artist TEXT COLLATE NOCASE, SourceID INTEGER);

@@ -1,0 +1,2 @@
+-- The pictures' image data.
+CREATE TABLE Sources (SourceID INTEGER PRIMARY KEY, SourceData BLOB);
