@@ -1,7 +1,8 @@
 ''' <summary>
 ''' Usage: IxraVik.Example.exe MediaFile [LyricsDatabaseFolder Time]
 ''' Prints the file's type, plays it a moment through DirectShow with its duration and position,
-''' and with a folder holding MediaLyrics.sdf, the lyrics line at Time ("hh:mm:ss").
+''' prints its MCI info and plays it a moment through MCI, and with a folder holding
+''' MediaLyrics.sdf, prints the lyrics line at Time ("hh:mm:ss").
 ''' </summary>
 Module Program
     Sub Main(ByVal Args As String())
@@ -15,6 +16,22 @@ Module Program
             Player.PlayerStop()
         Else
             Console.WriteLine("DirectShow cannot play it: " & AUD.LastError)
+        End If
+
+        Dim Info As New MCI.MCIMediaInfo
+        If Info.OpenAudio("info", MediaFile) Then
+            Info.GetAudioInfo("info", MediaFile)
+            Info.ClosePlaybackAlias("info")
+            Console.WriteLine("MCI: " & AUD.FormString & ", " & AUD.Size & " bytes")
+            Dim MCIPlayer As New MCI.AudioMCIPlayer
+            MCIPlayer.Filename = MediaFile
+            MCIPlayer.OpenAudio(MediaFile, MCIPlayer.Jako)
+            MCIPlayer.PlayAudio()
+            Threading.Thread.Sleep(1500)
+            Console.WriteLine("MCI: " & MCIPlayer.GetPlayingStatus.TrimEnd(" "c, ChrW(0)) & " at " & MCIPlayer.PositionInMS & " ms")
+            MCIPlayer.ClosePlayback()
+        Else
+            Console.WriteLine("MCI cannot open it: " & AUD.LastError)
         End If
 
         If Args.Length > 2 Then

@@ -412,7 +412,8 @@ Public Class MCI
             On Error Resume Next
             ' This redirects an already-open device's video into hWnd and waits until MCI has done
             ' so.
-            Me.iReturn = mciSendString("window " & Jako & " handle " & hWnd & " wait", Nothing, 0, 0)
+            ' An empty reply buffer, not Nothing: Mono cannot hand a Nothing buffer back.
+            Me.iReturn = mciSendString("window " & Jako & " handle " & hWnd & " wait", "", 0, 0)
             If iReturn <> 0 Then VID.LastError = GetError(iReturn)
         End Sub
         Public Function OpenMovie( ByVal FileToOpen As String, ByVal Aliaso As String, ByVal hWnd As Integer, ByVal InWindow As Boolean) As Boolean

@@ -62,6 +62,26 @@ Friend Class MediaFiles
         Return FilePath
     End Function
 
+    ''' <summary>
+    ''' An AVI of a 320x240 video stream at 25 frames a second, with empty frames.
+    ''' </summary>
+    Public Function Avi(ByVal Name As String, ByVal Seconds As Integer) As String
+        Dim Frames As Integer = Seconds * 25
+        Dim Chunk As Func(Of String, IEnumerable(Of Byte), IEnumerable(Of Byte)) =
+            Function(Id, Data) Text.Encoding.ASCII.GetBytes(Id).Concat(BitConverter.GetBytes(Data.Count())).Concat(Data)
+        Dim Numbers As Func(Of Integer(), IEnumerable(Of Byte)) = Function(Values) Values.SelectMany(AddressOf BitConverter.GetBytes)
+        Dim Mjpg As Integer = BitConverter.ToInt32(Text.Encoding.ASCII.GetBytes("MJPG"), 0)
+        Dim Header As IEnumerable(Of Byte) = Chunk("avih", Numbers({40000, 0, 0, &H10, Frames, 0, 1, 0, 320, 240, 0, 0, 0, 0}))
+        Dim Stream As IEnumerable(Of Byte) = Chunk("strh", Text.Encoding.ASCII.GetBytes("vids").Concat(Numbers({Mjpg, 0, 0, 0, 1, 25, 0, Frames, 0, -1, 0, 0, 240 << 16 Or 320}))).
+            Concat(Chunk("strf", Numbers({40, 320, 240, 24 << 16 Or 1, Mjpg, 320 * 240 * 3, 0, 0, 0, 0})))
+        Dim Body As IEnumerable(Of Byte) = Text.Encoding.ASCII.GetBytes("AVI ").
+            Concat(Chunk("LIST", Text.Encoding.ASCII.GetBytes("hdrl").Concat(Header).Concat(Chunk("LIST", Text.Encoding.ASCII.GetBytes("strl").Concat(Stream))))).
+            Concat(Chunk("LIST", Text.Encoding.ASCII.GetBytes("movi").Concat(Enumerable.Range(0, Frames).SelectMany(Function(Frame) Chunk("00dc", New Byte(7) {})))))
+        Dim FilePath As String = Path.Combine(Folder, Name)
+        File.WriteAllBytes(FilePath, Chunk("RIFF", Body).ToArray())
+        Return FilePath
+    End Function
+
     Public Shared Function Png(ByVal Width As Integer) As Byte()
         Using Picture As New Bitmap(Width, 2), Stream As New MemoryStream
             Picture.Save(Stream, Imaging.ImageFormat.Png)

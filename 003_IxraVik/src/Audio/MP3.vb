@@ -301,6 +301,7 @@ Public Class MP3
                 .Encoded_By = TextFrame(Tag, "TENC")
                 .Original_Artist = TextFrame(Tag, "TOPE")
                 .Original_Album = TextFrame(Tag, "TOAL")
+                ' TagLib keeps the original year as TDOR and writes it as TORY into a v2.3 tag.
                 .Original_Year = TextFrame(Tag, "TDOR")
                 .ArtistPictures = Tag.Pictures.Select(Function(Picture) Helper.BytesToImg(Picture.Data.Data)).ToArray()
                 Dim Front As Integer = Array.FindIndex(Tag.Pictures, Function(Picture) Picture.Type = TagLib.PictureType.FrontCover)
