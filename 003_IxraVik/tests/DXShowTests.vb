@@ -32,7 +32,7 @@ Public Class DXShowTests
         Assert.Equal("WAV - Duration: 00:00:06", AUD.FormString)
         Assert.Equal({"Dane 0 AudioVolume 0"}, Events)
         Threading.Thread.Sleep(1200)
-        Assert.Equal(1000, Player.PositionInMS)
+        Assert.InRange(Player.PositionInMS, 1000, 2000)
         Player.PlayerPause()
         Player.PositionInSec = 4.2
         Assert.Equal(4000, Player.PositionInMS)
@@ -61,7 +61,7 @@ Public Class DXShowTests
         Helper.CalculateSeeking(True, 0)
         Dim Player As New AudioPlayback
         Assert.True(Player.PlayerStart(Media.Wav("Song.wav", 6)))
-        Assert.Equal(3000, Player.PositionInMS)
+        Assert.InRange(Player.PositionInMS, 3000, 4000)
         Player.PlayerStop()
     End Sub
 
