@@ -195,6 +195,13 @@ static int is(const char *word, const char *keyword)
     return word && strcasecmp(word, keyword) == 0;
 }
 
+static int is_integer(const char *word)
+{
+    char *end;
+    strtol(word, &end, 10);
+    return end != word && !*end;
+}
+
 static int open_device(char **w, int n)
 {
     const char *element = w[1], *type = NULL, *alias = w[1];
@@ -295,10 +302,9 @@ static int setaudio(struct device *d, char **w, int n)
     }
     if (n != at + 3 || !is(w[at], "volume") || !is(w[at + 1], "to"))
         return ERR_UNRECOGNIZED_KEYWORD;
-    char *end;
-    long value = strtol(w[at + 2], &end, 10);
-    if (*end)
+    if (!is_integer(w[at + 2]))
         return ERR_BAD_INTEGER;
+    long value = strtol(w[at + 2], NULL, 10);
     if (value < 0 || value > 1000)
         return ERR_OUTOFRANGE;
     *target = (int)value;
@@ -427,19 +433,18 @@ static int command(char **w, int n, char *reply, size_t size)
     }
     if (is(w[0], "window") || is(w[0], "put")) {
         static const char *states[] = {"hide", "show", "minimize", "maximize", "restore", "iconic", "normal", "no", "noactivate"};
-        char *end;
         if (!d->width)
             return ERR_UNSUPPORTED_FUNCTION;
         if (is(w[0], "put")) {
             if (n < 8 || !is(w[2], "window") || !is(w[3], "at"))
                 return ERR_MISSING_PARAMETER;
             for (int i = 4; i < 8; i++)
-                if (strtol(w[i], &end, 10), *end)
+                if (!is_integer(w[i]))
                     return ERR_BAD_INTEGER;
             return 0;
         }
         if (n > 3 && is(w[2], "handle"))
-            return strtol(w[3], &end, 10), *end ? ERR_BAD_INTEGER : 0;
+            return is_integer(w[3]) ? 0 : ERR_BAD_INTEGER;
         for (size_t i = 0; n > 3 && is(w[2], "state") && i < sizeof states / sizeof *states; i++)
             if (is(w[3], states[i]))
                 return 0;
