@@ -62,15 +62,18 @@ Public Class CDRom
     End Function
 
     ''' <summary>
-    ''' Seconds between the starts of entries Index - 1 and Index, so track i's length for i from 1
-    ''' to the lead-out; entry 0 gives its own start.
+    ''' Whole seconds, rounded down, between the starts of entries Index - 1 and Index, so track i's
+    ''' length for i from 1 to the lead-out; entry 0 gives its own start.
     ''' </summary>
     Public Function GetSeconds(ByVal Index As Integer) As Integer
-        Return StartSeconds(Index) - If(Index = 0, 0, StartSeconds(Index - 1))
+        Return (StartFrames(Index) - If(Index = 0, 0, StartFrames(Index - 1))) \ 75
     End Function
 
-    Private Function StartSeconds(ByVal Index As Integer) As Integer
-        Return Toc.TrackData(Index).Address_1 * 60 + Toc.TrackData(Index).Address_2
+    ''' <summary>
+    ''' The entry's full address in frames, 75 a second.
+    ''' </summary>
+    Private Function StartFrames(ByVal Index As Integer) As Integer
+        Return (Toc.TrackData(Index).Address_1 * 60 + Toc.TrackData(Index).Address_2) * 75 + Toc.TrackData(Index).Address_3
     End Function
 
     Public Sub CloseCDRom()

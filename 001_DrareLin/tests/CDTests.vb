@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The stand-in drives' discs (CDROM_DISCS) and the local CDDB (FREEDB_DATABASE) are folders of the
 ''' tests' own. The drive's root listing is, on Linux, the relative folder literally named "D:\".
-''' Disc D: tracks at frames 150, 20000 and 40000, lead-out at 60000 (2, 266, 533 and 800 s).
+''' Disc D: tracks at frames 150, 20000 and 40000, lead-out at 60000 (2, 266 2/3, 533 1/3 and 800 s).
 ''' </summary>
 Public Class CDTests
     Implements IDisposable
@@ -88,7 +88,7 @@ Public Class CDTests
     <Fact>
     Public Sub GetCDDBQuery_GivesDiscIdOffsetsAndDurations()
         Dim Scanner As New ScannerCD
-        Assert.Equal(DiscId & "+3+150+20000+40000+800<*>2*264*267*267*", Scanner.GetCDDBQuery("d"))
+        Assert.Equal(DiscId & "+3+150+20000+40000+800<*>2*264*266*266*", Scanner.GetCDDBQuery("d"))
         Assert.Empty(Events)
         File.WriteAllText(Path.Combine(Discs, "D.toc"), "")
         Assert.Equal("", Scanner.GetCDDBQuery("D"))
@@ -106,8 +106,8 @@ Public Class CDTests
         Assert.True(Scanner.ResponseReady)
         Assert.Equal({"Some Artist", "Some Album", "Rock", "1999", "Notes"}, {Scanner.nArtist, Scanner.nAlbum, Scanner.nGenre, Scanner.nYear, Scanner.nExtended})
         Assert.Equal({"1|First|00:04:24|264|CD Track: Stereo 44100 Khz, Frames: 19800|Live",
-                      "2|Track2|00:04:27|267|CD Track: Stereo 44100 Khz, Frames: 20025|",
-                      "3|Third, long title|00:04:27|267|CD Track: Stereo 44100 Khz, Frames: 20025|"}, Table())
+                      "2|Track2|00:04:26|266|CD Track: Stereo 44100 Khz, Frames: 19950|",
+                      "3|Third, long title|00:04:26|266|CD Track: Stereo 44100 Khz, Frames: 19950|"}, Table())
         Assert.Equal(RootFiles, CDDTable.Select(Function(Row) Row.Location))
         Assert.Equal({"9,2,41,30", "9,1,40,Some Artist - Some Album"}, Events)
     End Sub
@@ -140,8 +140,8 @@ Public Class CDTests
         Scanner.ScanCD("D", False)
         Assert.True(Scanner.ResponseReady)
         Assert.Equal({"1|Track1|00:04:24|264|CD Track: Stereo 44100 Khz, Frames: 19800|",
-                      "2|Track2|00:04:27|267|CD Track: Stereo 44100 Khz, Frames: 20025|",
-                      "3|Track3|00:04:27|267|CD Track: Stereo 44100 Khz, Frames: 20025|"}, Table())
+                      "2|Track2|00:04:26|266|CD Track: Stereo 44100 Khz, Frames: 19950|",
+                      "3|Track3|00:04:26|266|CD Track: Stereo 44100 Khz, Frames: 19950|"}, Table())
         Assert.Equal(RootFiles, CDDTable.Select(Function(Row) Row.Location))
     End Sub
 End Class
