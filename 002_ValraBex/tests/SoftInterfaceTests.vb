@@ -38,6 +38,22 @@ Public Class SoftInterfaceTests
         Return F
     End Function
 
+    Private Declare Function XOpenDisplay Lib "libX11.so.6" (ByVal Name As IntPtr) As IntPtr
+    Private Declare Function XGetWindowAttributes Lib "libX11.so.6" (ByVal Display As IntPtr, ByVal Window As IntPtr, ByVal Attributes As Byte()) As Integer
+    Private Declare Function XCloseDisplay Lib "libX11.so.6" (ByVal Display As IntPtr) As Integer
+
+    ''' <summary>
+    ''' Whether the X server has the form's window and all its parents mapped: XWindowAttributes
+    ''' (136 bytes on x86-64) holds map_state at offset 92, IsViewable being 2.
+    ''' </summary>
+    Private Shared Function OnScreen(ByVal F As Form) As Boolean
+        Dim Display As IntPtr = XOpenDisplay(IntPtr.Zero)
+        Dim Attributes(135) As Byte
+        XGetWindowAttributes(Display, F.Handle, Attributes)
+        XCloseDisplay(Display)
+        Return BitConverter.ToInt32(Attributes, 92) = 2
+    End Function
+
     Private Shared Sub Settle()
         For I As Integer = 1 To 10
             Application.DoEvents()
@@ -138,14 +154,14 @@ Public Class SoftInterfaceTests
         Settle()
         Assert.Equal(New Rectangle(0, 0, 1024, 768), F.Bounds)
         Assert.Equal(FormBorderStyle.None, F.FormBorderStyle)
-        Assert.True(F.TopMost AndAlso F.Visible)
+        Assert.True(F.TopMost AndAlso F.Visible AndAlso OnScreen(F))
 
         Dim Other As Form = ShownForm("PicViewer", New Rectangle(1100, 900, 150, 100))
         SoftInterface.WinFullAnyWindows(Other)
         Settle()
         Assert.Equal(New Rectangle(0, 0, 1280, 1024), Other.Bounds)
         Assert.Equal(FormBorderStyle.None, Other.FormBorderStyle)
-        Assert.True(Other.TopMost)
+        Assert.True(Other.TopMost AndAlso OnScreen(Other))
     End Sub
 
     <Fact>

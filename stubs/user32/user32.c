@@ -1,14 +1,17 @@
 /* Stand-in for user32.dll: SetWindowPos on the X11 windows of Mono's WinForms.
    Mono hands out a form's client window as its handle; the form's frame, whose place and size
    Mono reads back as the form's bounds, is that window's parent. X11 has no topmost layer, so
-   HWND_TOPMOST and the other insert-after values raise the window and HWND_BOTTOM lowers it. */
+   HWND_TOPMOST and the other insert-after values raise the window and HWND_BOTTOM lowers it.
+   SWP_HIDEWINDOW leaves the window mapped: its callers size a form while hidden, then call
+   Form.Show(), which on Windows shows it again, since WinForms reads its visibility back from the
+   window; Mono's Show() does nothing for a form it counts visible, so a window unmapped here
+   would stay off screen. */
 #include <X11/Xlib.h>
 
 #define SWP_NOSIZE 0x1
 #define SWP_NOMOVE 0x2
 #define SWP_NOZORDER 0x4
 #define SWP_SHOWWINDOW 0x40
-#define SWP_HIDEWINDOW 0x80
 #define HWND_BOTTOM 1
 
 static Display *display;
@@ -49,8 +52,6 @@ int SetWindowPos(int hwnd, int insert_after, int x, int y, int cx, int cy, int f
     }
     if (flags & SWP_SHOWWINDOW)
         XMapWindow(display, w);
-    if (flags & SWP_HIDEWINDOW)
-        XUnmapWindow(display, w);
     XSync(display, False);
     return 1;
 }
