@@ -16,13 +16,13 @@ Public Class FlashTests
 
     ''' <summary>
     ''' A SWF header: signature, version, length, the frame RECT (0 to 11000 by 0 to 8000 twips,
-    ''' 15-bit fields), 24 frames a second and 300 frames.
+    ''' 15-bit fields), 23.98 frames a second (FA 17 in 8.8 fixed point) and 300 frames.
     ''' </summary>
     Private Function Swf(ByVal Signature As String) As String
         Dim Bits As String = "01111" & String.Concat({0, 11000, 0, 8000}.Select(Function(Value) Convert.ToString(Value, 2).PadLeft(15, "0"c)))
         Bits = Bits.PadRight(((Bits.Length + 7) \ 8) * 8, "0"c)
         Dim Rect As IEnumerable(Of Byte) = Enumerable.Range(0, Bits.Length \ 8).Select(Function(I) Convert.ToByte(Bits.Substring(I * 8, 8), 2))
-        Return Save("Movie.swf", Text.Encoding.ASCII.GetBytes(Signature).Concat({10, 40, 0, 0, 0}).Concat(Rect).Concat({0, 24, 44, 1, 0, 0}))
+        Return Save("Movie.swf", Text.Encoding.ASCII.GetBytes(Signature).Concat({10, 40, 0, 0, 0}).Concat(Rect).Concat({&HFA, &H17, 44, 1, 0, 0}))
     End Function
 
     Private Shared Function Amf(ByVal Name As String, ByVal Value As Double) As IEnumerable(Of Byte)

@@ -79,6 +79,10 @@ Public Class TagTests
         File.WriteAllText(Path.Combine(Media.Folder, "notes.txt"), "TAG")
         Tagger.GetTagInfo(Path.Combine(Media.Folder, "notes.txt"), IDTagger.TagVersionEnum.V2)
         Assert.False(IDTagger.TagsData.V2.Present)
+        Dim Reader As New MP3
+        Reader.GetID3v2Tag(Media.Mp3("Plain.mp3", 1), True)
+        Assert.Equal(-1, Reader.Properties.HeadInfo.ID3v2Version)
+        Assert.False(IDTagger.TagsData.V2.Present)
     End Sub
 
     <Fact>
@@ -121,6 +125,23 @@ Public Class TagTests
     End Sub
 
     <Fact>
+    Public Sub SetTagInfo_V2_ATagWithoutGenreKeepsNone()
+        Dim Song As String = Media.Mp3("Plain.mp3", 1)
+        Using File As TagLib.File = TagLib.File.Create(Song)
+            File.Tag.Title = "Title"
+            File.Save()
+        End Using
+        Call New IDTagger().GetTagInfo(Song, IDTagger.TagVersionEnum.V2)
+        Assert.Equal(255, IDTagger.TagsData.V2.Genre)
+        IDTagger.TagsData.V2.Title = "New title"
+        Call New IDTagger().SetTagInfo(Song, IDTagger.TagVersionEnum.V2)
+        Using File As TagLib.File = TagLib.File.Create(Song)
+            Assert.Equal("New title", File.Tag.Title)
+            Assert.Empty(File.Tag.Genres)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ParseArtistTitle_AndGetGenreByte()
         Dim Parsed As IDTagger.TagV1Struct = IDTagger.ParseArtistTitle("C:\Music\ Band  -  Song .mp3")
         Assert.True(Parsed.Present)
@@ -133,15 +154,16 @@ Public Class TagTests
     End Sub
 
     Private Shared Function Chunk(ByVal Name As String, ByVal Data As Byte()) As Byte()
-        Return Field(Name, 4).Concat(BitConverter.GetBytes(Data.Length)).Concat(Data).ToArray()
+        Return Field(Name, 4).Concat(BitConverter.GetBytes(Data.Length)).Concat(Data).Concat(New Byte(Data.Length Mod 2 - 1) {}).ToArray()
     End Function
 
     <Fact>
     Public Sub GetWAVTag_ReadsInfoAndId3Chunks()
-        Dim Info As Byte() = Field("INFO", 4).Concat(Chunk("INAM", Field("Song Title", 12))).Concat(Chunk("IART", Field("Band", 4))).
-            Concat(Chunk("IGNR", Field("Rock", 4))).Concat(Chunk("ICRD", Field("1999", 4))).Concat(Chunk("ITRK", Field("7", 2))).ToArray()
+        ' Odd-sized items and chunks are followed by a pad byte, as ffmpeg writes them.
+        Dim Info As Byte() = Field("INFO", 4).Concat(Chunk("ICRD", Field("1999", 5))).Concat(Chunk("INAM", Field("Song Title", 12))).Concat(Chunk("IART", Field("Band", 4))).
+            Concat(Chunk("IGNR", Field("Rock", 5))).Concat(Chunk("ITRK", Field("7", 2))).ToArray()
         IDTagger.ResetTags()
-        Call New WAV().GetWAVTag(Media.Wav("Info.wav", 0.1, Chunks:=Chunk("LIST", Info)))
+        Call New WAV().GetWAVTag(Media.Wav("Info.wav", 0.1, Chunks:=Chunk("JUNK", Field("x", 3)).Concat(Chunk("LIST", Info)).ToArray()))
         With IDTagger.TagsData.V2
             Assert.Equal({"Song Title", "Band", "1999"}, {.Title, .Artist, .Year})
             Assert.Equal({17, 7}, {.Genre, .Track})

@@ -282,9 +282,12 @@ Public Class MP3
         On Error Resume Next
         If EraseTagData Then IDTagger.TagsData.V2 = New IDTagger.TagV2Struct
         Properties.HeadInfo.ID3v2Version = -1
+        ' 255 is ID3's "no genre", kept unless the tag names one.
+        IDTagger.TagsData.V2.Genre = 255
         Using File As TagLib.File = TagLib.File.Create(FileName, "audio/mpeg", TagLib.ReadStyle.None)
             Dim Tag As TagLib.Id3v2.Tag = CType(File.GetTag(TagLib.TagTypes.Id3v2, False), TagLib.Id3v2.Tag)
-            If Tag Is Nothing Then Exit Sub
+            ' TagLib gives every MPEG file an ID3v2 tag object; only one read from the file counts.
+            If Tag Is Nothing OrElse (File.TagTypesOnDisk And TagLib.TagTypes.Id3v2) = 0 Then Exit Sub
             Properties.HeadInfo.ID3v2Version = Tag.Version
             With IDTagger.TagsData.V2
                 .Present = True
@@ -306,7 +309,7 @@ Public Class MP3
                 .ArtistPictures = Tag.Pictures.Select(Function(Picture) Helper.BytesToImg(Picture.Data.Data)).ToArray()
                 Dim Front As Integer = Array.FindIndex(Tag.Pictures, Function(Picture) Picture.Type = TagLib.PictureType.FrontCover)
                 .AlbumCoverSmall = .ArtistPictures(Math.Max(Front, 0))
-                .Genre = New IDTagger().GetGenreByte(Tag.FirstGenre)
+                If Tag.FirstGenre > "" Then .Genre = New IDTagger().GetGenreByte(Tag.FirstGenre)
             End With
         End Using
     End Sub

@@ -148,11 +148,12 @@ Public Class WAV
                     ReDim Preserve RiffFrames(RiffFrames.Length)
                 End If
                 RiffFrames(RiffFrames.Length - 1).Name = ReadFourCC()
-                ' Length covers only the chunk data, not its 8-byte header.
+                ' Length covers only the chunk data, not its 8-byte header nor the pad byte that
+                ' follows odd-sized data.
                 RiffFrames(RiffFrames.Length - 1).Length = ReadDWord()
                 ' Data starts right after the name and length fields.
                 RiffFrames(RiffFrames.Length - 1).StartOfData = RIFFfile.Position
-                RIFFfile.Seek(RiffFrames(RiffFrames.Length - 1).Length, IO.SeekOrigin.Current)
+                RIFFfile.Seek(RiffFrames(RiffFrames.Length - 1).Length + (RiffFrames(RiffFrames.Length - 1).Length And 1), IO.SeekOrigin.Current)
             Loop
 
             For Each RF As RiffFrame In RiffFrames
@@ -170,8 +171,9 @@ Public Class WAV
                             End If
                             InfoItems(InfoItems.Length - 1).TAGNAME = ReadFourCC()
                             ' Each INFO item is a FourCC id, a little-endian byte count, then
-                            ' text.
-                            InfoItems(InfoItems.Length - 1).Data = ReadString(ReadDWord)
+                            ' text, and a NUL pad byte after an odd count.
+                            Dim ItemLength As Long = ReadDWord()
+                            InfoItems(InfoItems.Length - 1).Data = ReadString(ItemLength + (ItemLength And 1))
                             ' An id not found in the table keeps its raw FourCC as the friendly
                             ' name.
                             InfoItems(InfoItems.Length - 1).FriendlyName = InfoItems(InfoItems.Length - 1).TAGNAME

@@ -78,12 +78,12 @@ Public Class Flash
 
         Private Sub ReadFrameRate()
             On Error Resume Next
-            ' The low byte comes first, and the second byte is the whole-number part, so 00 18
-            ' gives 24.
+            ' 8.8 fixed point: the low byte comes first and counts 256ths, the second byte is the
+            ' whole-number part, so 00 18 gives 24 and F8 1D gives 29.97.
             Dim fixed_point_number As Byte = GetNextByte()
             Dim fixed_point_6bit_number As Byte = GetNextByte()
 
-            DataInformation.MediaInformation.VID.FrameRate = (fixed_point_6bit_number + (fixed_point_number / 100))
+            DataInformation.MediaInformation.VID.FrameRate = (fixed_point_6bit_number + (fixed_point_number / 256))
 
         End Sub
 
