@@ -275,8 +275,8 @@ Public Class MCI
             Get
                 iReturn = mciSendString("status " & Jako & " ready", sReturn, 128, 0)
                 ' CBool accepts "true" or "false" text. There is no On Error here, so any other
-                ' reply throws.
-                Dim mReady As Boolean = CBool(Trim(sReturn))
+                ' reply throws. The reply ends at its NUL; the buffer's old contents follow.
+                Dim mReady As Boolean = CBool(Trim(sReturn.Split(Chr(0))(0)))
                 Return mReady
             End Get
         End Property

@@ -49,6 +49,11 @@ Public Class MCITests
         Assert.Equal({4000, New FileInfo(Movie).Length}, {VID.Duration, VID.Size})
         Assert.Equal("AVI - Duration: 00:00:04", VID.FormString)
 
+        Dim Tune As String = Media.Midi("Tune.mid")
+        Assert.True(Info.OpenAudio("tune", Tune))
+        Assert.True(Info.GetAudioInfo("tune", Tune))
+        Assert.Equal({2000, New FileInfo(Tune).Length}, {AUD.Duration, AUD.Size})
+
         Assert.False(Info.OpenAudio("missing", Path.Combine(Media.Folder, "Missing.wav")))
         Assert.Equal("The file cannot be found.", AUD.LastError)
         File.WriteAllText(Path.Combine(Media.Folder, "Text.mp3"), "no sound here")
@@ -65,6 +70,7 @@ Public Class MCITests
         Assert.InRange(AUD.Duration, 9900, 10100)
         Assert.True(Player.PlayAudio())
         Assert.True(Player.IsDevicePlaying)
+        Assert.True(Player.IsDeviceReady)
         Threading.Thread.Sleep(300)
         Assert.InRange(Player.PositionInMS, 250, 900)
         Player.PositionInMS = 5000
@@ -120,6 +126,18 @@ Public Class MCITests
         Threading.Thread.Sleep(800)
         Assert.False(Player.IsDevicePlaying)
         Assert.Equal(1500, Player.PositionInMS)
+    End Sub
+
+    <Fact>
+    Public Sub AudioMCIPlayer_PlaysAMidiFile()
+        Dim Tune As String = Media.Midi("Tune.midi")
+        Dim Player As New MCI.AudioMCIPlayer
+        Player.Filename = Tune
+        Assert.True(Player.OpenAudio(Tune, Player.Jako))
+        Assert.Equal(2000, AUD.Duration)
+        Assert.True(Player.PlayAudio())
+        Assert.True(Player.IsDevicePlaying)
+        Player.ClosePlayback()
     End Sub
 
     <Fact>
@@ -187,15 +205,15 @@ Public Class MCITests
 
     <Fact>
     Public Sub MixerControlling_SetsAndMutesTheWaveOutVolume()
-        Hardware.Mixer.MixerControlling.SetVolume(&H4000)
-        Assert.Equal(&H4000, Hardware.Mixer.MixerControlling.GetVolume())
-        Hardware.Mixer.MixerControlling.SetMute(True)
-        Hardware.Mixer.MixerControlling.SetMute(False)
-        Assert.Equal(&H4000, Hardware.Mixer.MixerControlling.GetVolume())
-        Assert.False(Hardware.Mixer.MixerControlling.GetMute())
+        Hardware.Mixer.MixerControlling.SetVolume(&HC000)
+        Assert.Equal(&HC000, Hardware.Mixer.MixerControlling.GetVolume())
         Hardware.Mixer.MixerControlling.SetMute(True)
         Assert.True(Hardware.Mixer.MixerControlling.GetMute())
+        Hardware.Mixer.MixerControlling.SetMute(False)
+        Assert.Equal(&HC000, Hardware.Mixer.MixerControlling.GetVolume())
+        Assert.False(Hardware.Mixer.MixerControlling.GetMute())
         Hardware.Mixer.MixerControlling.SetVolume(&HFFFF)
+        Assert.Equal(&HFFFF, Hardware.Mixer.MixerControlling.GetVolume())
     End Sub
 
     <Fact>

@@ -82,6 +82,18 @@ Friend Class MediaFiles
         Return FilePath
     End Function
 
+    ''' <summary>
+    ''' A standard MIDI file of one note 2 s long: 96 ticks a quarter note at the default 120
+    ''' quarter notes a minute, the note ending after 384 ticks.
+    ''' </summary>
+    Public Function Midi(ByVal Name As String) As String
+        Dim Events As Byte() = {0, &H90, 60, 64, &H83, 0, &H80, 60, 64, 0, &HFF, &H2F, 0}
+        Dim FilePath As String = Path.Combine(Folder, Name)
+        File.WriteAllBytes(FilePath, Text.Encoding.ASCII.GetBytes("MThd").Concat({0, 0, 0, 6, 0, 0, 0, 1, 0, 96}).
+            Concat(Text.Encoding.ASCII.GetBytes("MTrk")).Concat({0, 0, 0, CByte(Events.Length)}).Concat(Events).ToArray())
+        Return FilePath
+    End Function
+
     Public Shared Function Png(ByVal Width As Integer) As Byte()
         Using Picture As New Bitmap(Width, 2), Stream As New MemoryStream
             Picture.Save(Stream, Imaging.ImageFormat.Png)

@@ -1,7 +1,8 @@
 /* Stand-in for winmm.dll: the MCI command strings the program sends (mciSendStringA and its
    helpers) and the wave-out volume. The sound device and the MCI drivers are a device and a
    renderer and are not rebuilt: each open device keeps the facts of its file, read through
-   Debian's libmediainfo (length, channels, bits per sample, frame size and rate), a clock that
+   Debian's libmediainfo (length, channels, bits per sample, frame size and rate; a sequencer's
+   MIDI file's length from Debian's libsmf, as libmediainfo gives none), a clock that
    play, pause and seek move, and its volumes; nothing is heard or shown. The cdaudio device plays
    the disc of kernel32's stand-in CD drive (cdtoc.h): its tracks and their starts, TMSF seeks and
    millisecond positions counted from the start of the disc. Mono hands the strings over as UTF-8.
@@ -22,6 +23,12 @@ const char *MediaInfoA_Get(void *handle, int stream, size_t number, const char *
 void MediaInfoA_Delete(void *handle);
 enum { STREAM_GENERAL, STREAM_VIDEO, STREAM_AUDIO };
 #define INFO_TEXT 1
+
+/* libsmf's API (smf.h, which needs glib's headers), the calls for a standard MIDI file's length. */
+typedef struct smf_struct smf_t;
+smf_t *smf_load(const char *file);
+double smf_get_length_seconds(const smf_t *smf);
+void smf_delete(smf_t *smf);
 
 enum {
     ERR_INVALID_DEVICE_ID = 257, ERR_UNRECOGNIZED_KEYWORD = 259, ERR_UNRECOGNIZED_COMMAND = 261,
@@ -253,7 +260,14 @@ static int open_device(char **w, int n)
         d->height = atoi(MediaInfoA_Get(info, STREAM_VIDEO, 0, "Height", INFO_TEXT, 0));
         d->fps = atof(MediaInfoA_Get(info, STREAM_VIDEO, 0, "FrameRate", INFO_TEXT, 0));
         MediaInfoA_Delete(info);
-        if (d->length <= 0 || (!d->channels && !d->width) || (is(type, "waveaudio") && !d->channels))
+        if (is(type, "sequencer")) {
+            smf_t *smf = smf_load(path);
+            d->length = smf ? smf_get_length_seconds(smf) * 1000 : 0;
+            if (smf)
+                smf_delete(smf);
+            if (d->length <= 0)
+                return ERR_INVALID_FILE;
+        } else if (d->length <= 0 || (!d->channels && !d->width) || (is(type, "waveaudio") && !d->channels))
             return ERR_INVALID_FILE;
     }
     snprintf(d->alias, sizeof d->alias, "%s", alias);

@@ -281,6 +281,8 @@ Namespace DataInformation
                     h = md.Option_("Info_Version", "0.7.44.0;Ixvonix Software;")
                     Return True
                 Else
+                    ' Not kept, so the next call tries to load the library again.
+                    md = Nothing
                     Return False
                 End If
             Else

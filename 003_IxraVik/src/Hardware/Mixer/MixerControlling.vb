@@ -128,8 +128,8 @@ Public Class MixerControlling
 #End Region
 
     ''' <summary>
-    ''' SetVolume stores the packed two-channel value here unless muting, and GetVolume stores the
-    ''' left-channel word. SetMute(False) replays it.
+    ''' SetVolume stores the packed two-channel value here unless muting. SetMute(False) replays its
+    ''' left-channel word.
     ''' </summary>
     Private Shared CurrentVolume As UInteger
 
@@ -147,12 +147,11 @@ Public Class MixerControlling
         ' errors to callers.
         On Error Resume Next
         ' A zero handle is taken by winmm as device identifier 0. The return code is not checked.
-        Dim result As Integer = waveOutGetVolume(IntPtr.Zero, CurrentVolume)
-        ' Only the low word, the left channel, is kept, in the range 0 to 65535. For &HC0004000
-        ' this gives &H4000 (16384).
-        CurrentVolume = CurrentVolume And &HFFFF
-
-        Return CurrentVolume
+        Dim Volume As UInteger
+        Dim result As Integer = waveOutGetVolume(IntPtr.Zero, Volume)
+        ' Only the low word, the left channel, is returned, in the range 0 to 65535. For
+        ' &HC0004000 this gives &H4000 (16384).
+        Return Volume And &HFFFF
     End Function
 
     Public Shared Sub SetVolume(ByVal Level As Integer, Optional ByVal ForMute As Boolean = False)
@@ -162,7 +161,7 @@ Public Class MixerControlling
 
         ' Level is copied into both halves: the low word sets the left channel and the high word
         ' the right. Level &H4000 gives &H40004000.
-        NewVolume = CType(((Level And &HFFFF) Or (Level << 16)), UInteger)
+        NewVolume = CUInt(Level And &HFFFF) Or (CUInt(Level And &HFFFF) << 16)
         result = waveOutSetVolume(IntPtr.Zero, NewVolume)
 
         ' A mute writes 0 to the device but keeps the stored level, so SetMute(False) can restore
@@ -175,8 +174,7 @@ Public Class MixerControlling
 
     Public Shared Function GetMute() As Boolean
         On Error Resume Next
-        ' Mute is inferred from a left-channel level of 0, with no separate flag. This call also
-        ' overwrites CurrentVolume through GetVolume.
+        ' Mute is inferred from a left-channel level of 0, with no separate flag.
         If GetVolume() = 0 Then
             Return True
         Else
@@ -194,7 +192,7 @@ Public Class MixerControlling
         If boolMute Then
             SetVolume(0, True)
         Else
-            SetVolume(CType(CurrentVolume, Integer), True)
+            SetVolume(CInt(CurrentVolume And &HFFFF), True)
         End If
     End Sub
 
