@@ -155,6 +155,11 @@ Public Class SoftInterfaceTests
         Assert.Equal(New Rectangle(0, 0, 1024, 768), F.Bounds)
         Assert.Equal(FormBorderStyle.None, F.FormBorderStyle)
         Assert.True(F.TopMost AndAlso F.Visible AndAlso OnScreen(F))
+        SetReg("Options\WindowsModes", "FullScreenMonitor", "Primary")
+        SoftInterface.WinFull(F)
+        Settle()
+        Assert.Equal(New Rectangle(0, 0, 1280, 1024), F.Bounds)
+        Assert.True(OnScreen(F))
 
         Dim Other As Form = ShownForm("PicViewer", New Rectangle(1100, 900, 150, 100))
         SoftInterface.WinFullAnyWindows(Other)
