@@ -9,7 +9,9 @@ Public Class MediaLoadChecker
 
     Public Shared Event DiscLoaded As DiscLoadedEventHandler
 
-    Private Shared Timing As New System.Timers.Timer(300)
+    ' One tick at a time: OnTimedEvent starts the next when its check is done, so slow drive
+    ' queries never overlap and the counter and the single raise need no lock.
+    Private Shared Timing As New System.Timers.Timer(300) With {.AutoReset = False}
     Private Shared Timeout As Integer = 6
     Public Shared CDRomHandle As IntPtr
     Public Shared CDLetter As String
@@ -44,6 +46,8 @@ Public Class MediaLoadChecker
             ' Handler removed so the next StartCheck attaches it only once.
             RemoveHandler Timing.Elapsed, AddressOf OnTimedEvent
             RaiseEvent DiscLoaded()
+        Else
+            Timing.Start()
         End If
         Timeout += 1
     End Sub
