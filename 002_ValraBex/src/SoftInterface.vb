@@ -88,9 +88,9 @@ Public Class SoftInterface
         Dim GlobalBool1 As Boolean = True, LocalBool1 As String = Reg.GetValue(GlobalBool1, "Options\WindowsModes", "FullScreenMonitor", "Primary"), LocalMonitor As Screen
         Dim I As Integer
         If LocalBool1 = "Primary" Then
-            LocalMonitor = Screen.FromHandle(Helper.ProcessorHwnd)
-        Else
             LocalMonitor = Screen.PrimaryScreen
+        Else
+            LocalMonitor = Screen.FromHandle(Helper.ProcessorHwnd)
         End If
         ' With a single monitor the stored name is ignored.
         If (Screen.AllScreens.Length > 1) Then
