@@ -57,6 +57,8 @@ Public Class Libraries
             ' The function's own return value doubles as a failure flag: True means an error
             ' occurred, and the Return line inverts it into success.
             AddFolder = True
+            ' The library loaded before the failure is closed too.
+            If [lib] IsNot Nothing Then [lib].Close()
             RaiseMyEvent(Messkeys.Error_, ConnectionTypes.MsgBoxError, Messkeys.Error_.SI(74), ex.Message)
         Finally
             ' Reached after success or failure; the success message is raised only while the flag
@@ -89,6 +91,7 @@ Public Class Libraries
             [lib].Close()
         Catch ex As Exception
             DeleteFolderFromLibrary = True
+            If [lib] IsNot Nothing Then [lib].Close()
             RaiseMyEvent(Messkeys.Error_, ConnectionTypes.Error_, Messkeys.Warning_Data_Collection.SI(3) & " - " & Path.GetFileName(CurrentFolder), ex.Message)
         Finally
             If DeleteFolderFromLibrary = False Then RaiseMyEvent(Messkeys.Error_, ConnectionTypes.Info, Messkeys.General.SI(134))
