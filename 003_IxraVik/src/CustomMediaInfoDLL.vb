@@ -104,9 +104,17 @@ Public Class CustomMediaInfoDLL
     End Function
     Public Sub Close()
         On Error Resume Next
-        ' Close is skipped when the handle is zero or negative as a 32-bit value. Errors are
-        ' ignored.
-        If Not Handle.ToInt32 <= 0 Then MediaInfo_Close(Handle)
+        ' Close is skipped when the handle is zero or negative; a 64-bit handle is read whole.
+        ' Errors are ignored.
+        If Not Handle.ToInt64 <= 0 Then MediaInfo_Close(Handle)
+    End Sub
+    ''' <summary>
+    ''' The native handle is deleted when the instance is dropped, if the library loaded.
+    ''' </summary>
+    Protected Overrides Sub Finalize()
+        On Error Resume Next
+        If IsOpenedMD And Handle <> IntPtr.Zero Then MediaInfo_Delete(Handle)
+        MyBase.Finalize()
     End Sub
     Public Function Inform() As String
         On Error Resume Next

@@ -50,9 +50,11 @@ Public Class DXShow
             Dim hr As Integer = 0
             If graphBuilder Is Nothing OrElse basicAudio Is Nothing Then Exit Sub
             ' The current level is read back into currentVolume before silencing, so unmuting
-            ' restores it.
+            ' restores it; a level already silent (a second mute) keeps the one saved before.
             If Miute Then
-                hr = basicAudio.get_Volume(currentVolume)
+                Dim Level As Integer
+                hr = basicAudio.get_Volume(Level)
+                If Level <> VolumeSilence Then currentVolume = Level
                 hr = basicAudio.put_Volume(VolumeSilence)
             Else
                 hr = basicAudio.put_Volume(currentVolume)
@@ -147,10 +149,11 @@ Public Class DXShow
             hr = graphBuilder.RenderFile(FileName, vbNullString)
 
             ' On a render failure the error text goes out through the Connection event, the graph
-            ' is dropped and no interfaces are assigned.
+            ' is released and dropped and no interfaces are assigned.
             If hr < 0 Then
                 AUD.LastError = DsError.GetErrorText(hr)
                 RaiseEvent Connection(ConnectionTypes.IDEzdarzenie, IDEv_AudioRenderError, 0, 0, AUD.LastError, 0)
+                Marshal.ReleaseComObject(graphBuilder)
                 graphBuilder = Nothing
                 Return False
             End If
@@ -166,10 +169,10 @@ Public Class DXShow
             ResetAud()
             Dim dblVar As Double
             mediaPosition.get_Duration(dblVar)
-            ' CInt rounds the duration in seconds before scaling, so 12.6 s gives 13000 ms; CInt
-            ' rounds halves to even, so 12.5 s gives 12000.
-            AUD.Duration = CInt(dblVar) * 1000
-            AUD.TimeLength = TimeSpan.FromMilliseconds(Math.Round(AUD.Duration)).ToString
+            ' Seconds to milliseconds, so 12.6 s gives 12600 ms; the length shown is rounded to
+            ' whole seconds.
+            AUD.Duration = dblVar * 1000
+            AUD.TimeLength = TimeSpan.FromSeconds(Math.Round(AUD.Duration / 1000)).ToString
             Dim FnExt = UCase(Path.GetExtension(FileName)).Remove(0, 1)
             ' Bitrate, channel and frequency parts appear only when set. With no extension,
             ' Remove(0, 1) raises an error that On Error Resume Next skips, so FormString is not
@@ -183,9 +186,8 @@ Public Class DXShow
                 mediaSeeking.SetTimeFormat(TimeFormat.MediaTime)
                 mediaSeeking.SetPositions(StartPoint, AMSeekingSeekingFlags.AbsolutePositioning, Nothing, AMSeekingSeekingFlags.NoPositioning)
                 PositionInMS = PlaybackSeeking.PlayStartMilliseconds
-                ' The read-back position is rounded to whole seconds, so anything under half a
-                ' second reads as 0. Listeners then get "Bookmarks" and can set AddData to False
-                ' to stop playback.
+                ' A read-back position of 0 means the seek failed. Listeners then get "Bookmarks"
+                ' and can set AddData to False to stop playback, and PlayerStart returns False.
                 If PositionInMS() = 0 Then
                     Dim AddData As Object = True
                     RaiseEvent Connection(ConnectionTypes.Dane, 0, 0, 0, "Bookmarks", AddData)
@@ -193,6 +195,7 @@ Public Class DXShow
                         PlayerStop()
                         RaiseEvent Connection(CType(20, ConnectionTypes), 58, 0, 0, "MainError", 0)
                         RaiseEvent Connection(CType(5, ConnectionTypes), 58, 0, 0, "", 0)
+                        Return False
                     Else
                         RaiseEvent Connection(CType(20, ConnectionTypes), 58, 0, 0, "BarInfo", 0)
                     End If
@@ -225,8 +228,8 @@ Public Class DXShow
             Get
                 Dim dblVar As Double
                 mediaPosition.get_CurrentPosition(dblVar)
-                ' Whole seconds times 1000, rounded the same way as the duration in PlayerStart.
-                Return CInt(dblVar) * 1000
+                ' Seconds to milliseconds, as the duration in PlayerStart.
+                Return dblVar * 1000
             End Get
             Set(value As Double)
                 ' IMediaPosition works in seconds, so 2500 ms is set as 2.5.
@@ -287,11 +290,15 @@ Public Class DXShow
         Public Sub GetAudioProperties(FileName As String)
             On Error Resume Next
             ResetAud()
+            ' The file's own graph gives its duration.
+            graphBuilder = New FilterGraph()
+            graphBuilder.RenderFile(FileName, vbNullString)
+            mediaPosition = CType(graphBuilder, IMediaPosition)
             Dim dblVar As Double
             mediaPosition.get_Duration(dblVar)
-            ' Same whole-second rounding as in PlayerStart.
-            AUD.Duration = CInt(dblVar) * 1000
-            AUD.TimeLength = TimeSpan.FromMilliseconds(Math.Round(AUD.Duration)).ToString
+            ' Same milliseconds as in PlayerStart.
+            AUD.Duration = dblVar * 1000
+            AUD.TimeLength = TimeSpan.FromSeconds(Math.Round(AUD.Duration / 1000)).ToString
             Dim FnExt = UCase(Path.GetExtension(FileName)).Remove(0, 1)
             ConstructFormString(TranslateExtToFileType(FileName))
         End Sub

@@ -212,14 +212,15 @@ Public Class Helper
 
     ''' <summary>
     ''' Bytes that are Nothing, or that do not decode as an image, yield Nothing instead of an
-    ''' exception.
+    ''' exception. The image returned is a copy that no longer needs the closed stream.
     ''' </summary>
     Public Shared Function BytesToImg(ByVal bmpBytes() As Byte) As Image
         On Error Resume Next
         Dim ms As New System.IO.MemoryStream(bmpBytes)
         Dim img As Image = Image.FromStream(ms)
 
-        BytesToImg = img
+        BytesToImg = New Bitmap(img)
+        img.Dispose()
         ms.Close()
 
     End Function

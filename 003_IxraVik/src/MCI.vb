@@ -149,7 +149,7 @@ Public Class MCI
         End Property
         Public WriteOnly Property ShutDownVideo As Boolean
             Set(value As Boolean)
-                If value = False Then
+                If value = True Then
                     ' "all" applies to every open MCI device, not only this instance's alias.
                     iReturn = mciSendString("set all video off", "", 0, 0)
                 Else
@@ -364,8 +364,8 @@ Public Class MCI
             FInfo.GetAudioInfo(Aliaso, FileToOpen)
             FInfo = Nothing
             ' When the file was opened under an alias other than Jako, the device held under Jako
-            ' is closed and Jako is cleared. The new device stays open under Aliaso.
-            If Aliaso <> Jako Then ClosePlayback()
+            ' is closed and the player goes on with the new device under Aliaso.
+            If Aliaso <> Jako Then ClosePlayback() : Jako = Aliaso
             Return True
         End Function
         Public Function PlayAudio() As Boolean
@@ -386,9 +386,10 @@ Public Class MCI
                 ' get event ID 0, and if sts is False all devices are closed and event ID 1 is
                 ' raised.
                 If Me.PositionInMS = 0 And PlaybackSeeking.SeekingOn = True Then
-                    Dim sts As Boolean = True
-                    RaiseEvent Connection(0, sts, 0)
-                    If sts = False Then CloseAllPlayback() : RaiseEvent Connection(&H1, 58, 0) : Return False
+                    Dim sts As Object = True
+                    ' Listeners answer through the by-reference Data2.
+                    RaiseEvent Connection(0, sts, sts)
+                    If CBool(sts) = False Then CloseAllPlayback() : RaiseEvent Connection(&H1, 58, 0) : Return False
                 End If
             Else
                 Me.iReturn = mciSendString("play " & Jako & "", "", 0, 0)
@@ -428,6 +429,8 @@ Public Class MCI
             ' With InWindow the device opens under Jako as a child of hWnd, so video draws inside
             ' that window. Otherwise it opens under Aliaso.
             If InWindow = True Then
+                ' The movie's facts below are read under the alias it is opened with.
+                Aliaso = Jako
                 Select Case LCase(System.IO.Path.GetExtension(FileToOpen))
                     Case ".avi"
                         Me.iReturn = mciSendString("open " & Chr(34) & shortfile & Chr(34) & " type avivideo alias " & Jako & " parent " & hWnd & " style child ", "", 0, 0)
@@ -466,7 +469,8 @@ Public Class MCI
             ' For example "AVI - W: 640 H: 480 - 00:02:06". Remove(0,1) drops the leading dot of
             ' the extension.
             VID.FormString = FormatString & " - W: " & VID.MediaRectangle.Width & " H: " & VID.MediaRectangle.Height & " - " & VID.TimeLength
-            If Aliaso <> Jako Then ClosePlayback()
+            ' As in OpenAudio, a movie opened under another alias replaces the one under Jako.
+            If Aliaso <> Jako Then ClosePlayback() : Jako = Aliaso
             RaiseEvent Connection(CByte(&H2), 0, 0)
             Return True
         End Function
@@ -481,13 +485,14 @@ Public Class MCI
                 End If
             End If
             If Me.PositionInMS = 0 And PlaybackSeeking.SeekingOn = True Then
-                Dim sts As Boolean = True
-                RaiseEvent Connection(0, sts, 0)
-                If sts = False Then CloseAllPlayback() : RaiseEvent Connection(&H1, 58, 0) : Return False
+                Dim sts As Object = True
+                ' Listeners answer through the by-reference Data2.
+                RaiseEvent Connection(0, sts, sts)
+                If CBool(sts) = False Then CloseAllPlayback() : RaiseEvent Connection(&H1, 58, 0) : Return False
             End If
-            ' This plain "play" is sent even after a seek-play, so playback continues from the
-            ' current position.
-            Me.iReturn = mciSendString("play " & Jako & "", "", 0, 0)
+            ' Without seeking a plain "play" continues from the current position; a seek-play has
+            ' already started, bounded by its end.
+            If PlaybackSeeking.SeekingOn = False Then Me.iReturn = mciSendString("play " & Jako & "", "", 0, 0)
             If iReturn <> 0 Then
                 VID.LastError = GetError(iReturn)
                 Return False
@@ -559,9 +564,10 @@ Public Class MCI
             If PlaybackSeeking.SeekingOn = True Then
                 PositionCDInMS = PlaybackSeeking.PlayStartMilliseconds
                 If PositionCDInMS = 0 And PlaybackSeeking.PlayStartMilliseconds >0 Then
-                    Dim sts As Boolean = True
-                    RaiseEvent Connection(0, sts, 0)
-                    If sts = False Then CloseAllPlayback() : RaiseEvent Connection(&H1, 58, 0) : Return False
+                    Dim sts As Object = True
+                    ' Listeners answer through the by-reference Data2.
+                    RaiseEvent Connection(0, sts, sts)
+                    If CBool(sts) = False Then CloseAllPlayback() : RaiseEvent Connection(&H1, 58, 0) : Return False
                 End If
                 ' The seeking branch returns here without "play cd" because the PositionCDInMS
                 ' setter has already issued "play cd from".

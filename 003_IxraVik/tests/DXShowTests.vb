@@ -35,7 +35,7 @@ Public Class DXShowTests
         Assert.InRange(Player.PositionInMS, 1000, 2000)
         Player.PlayerPause()
         Player.PositionInSec = 4.2
-        Assert.Equal(4000, Player.PositionInMS)
+        Assert.Equal(4200, Player.PositionInMS)
         Assert.True(Player.PlayerResume())
         Assert.Equal(0, Player.SetRate(2))
         Assert.Equal(0, Player.ModifyRate(-0.5))
@@ -48,9 +48,10 @@ Public Class DXShowTests
         Player.SetMute(False)
         Assert.Equal(-2000, Player.SetPlayerVolume)
 
-        Dim Info As New DXMediaInfo With {.mediaPosition = Player.mediaPosition}
-        Info.GetAudioProperties(File)
-        Assert.Equal("WAV - Duration: 00:00:06", AUD.FormString)
+        ' The file's own graph, not the player's, gives the length.
+        Call New DXMediaInfo().GetAudioProperties(Media.Wav("Short.wav", 2.5))
+        Assert.Equal(2500, AUD.Duration)
+        Assert.Equal("WAV - Duration: 00:00:02", AUD.FormString)
         Player.PlayerStop()
         Assert.Null(Player.mediaControl)
     End Sub

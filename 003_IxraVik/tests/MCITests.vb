@@ -21,6 +21,13 @@ Public Class MCITests
                 Return iReturn
             End Get
         End Property
+
+        Public ReadOnly Property VideoStatus As String
+            Get
+                mciSendString("status " & Jako & " video", sReturn, 128, 0)
+                Return sReturn
+            End Get
+        End Property
     End Class
 
     Public Sub New()
@@ -146,15 +153,17 @@ Public Class MCITests
         Dim Player As New VideoPlayer
         Player.Filename = Movie
         Assert.True(Player.OpenMovie(Movie, "movie", 0, False))
-        Assert.Equal("", Player.Jako)
+        Assert.Equal("movie", Player.Jako)
         Assert.Equal({4000, 1000, 25000}, {VID.Duration, VID.FrameRate, VID.Frequency})
         Assert.Equal(New Rectangle(0, 0, 320, 240), VID.MediaRectangle)
         Assert.Equal("AVI - W: 320 H: 240 - 00:00:04", VID.FormString)
         Assert.Equal(New Rectangle(0, 0, 320, 240), Player.GetDefaultSizeLocation("movie"))
 
         Using Screen As New Form
+            ' In a window the movie opens under Jako, whatever alias is given.
             Player.Filename = Movie
-            Assert.True(Player.OpenMovie(Movie, Player.Jako, Screen.Handle.ToInt32, True))
+            Assert.True(Player.OpenMovie(Movie, "other", Screen.Handle.ToInt32, True))
+            Assert.Equal(4000, VID.Duration)
             Assert.True(Player.PlayMovie())
             Assert.True(Player.IsDevicePlaying)
             VID.LastError = ""
@@ -168,6 +177,16 @@ Public Class MCITests
             Player.RestartMovie()
             Assert.True(Player.IsDevicePlaying)
             Assert.InRange(Player.PositionInMS, 0, 300)
+            Player.ShutDownVideo = True
+            Assert.StartsWith("off", Player.VideoStatus)
+            Player.ShutDownVideo = False
+            Assert.StartsWith("on", Player.VideoStatus)
+            ' Seeking plays the span it sets and stops at its end.
+            Helper.PlaybackSeeking = New Helper.PlaybackSeekingStructure With {.PlayStartMilliseconds = 1000, .PlayEndMilliseconds = 1500, .SeekingOn = True}
+            Assert.True(Player.PlayMovie())
+            Threading.Thread.Sleep(800)
+            Assert.False(Player.IsDevicePlaying)
+            Assert.Equal(1500, Player.PositionInMS)
         End Using
         Player.ClosePlayback()
         Player.MovieWindow(0)

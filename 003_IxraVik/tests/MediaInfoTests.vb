@@ -27,6 +27,13 @@ Public Class MediaInfoTests
         Assert.Equal(10000, Info.State_Get())
         Info.Close()
         Assert.Equal("", Info.GetInfo(CustomMediaInfoDLL.StreamKind.Audio, 0, "SamplingRate"))
+        ' Dropped instances give their handles back, so new ones keep opening files.
+        For I As Integer = 1 To 300
+            Call New CustomMediaInfoDLL().Open(Song)
+        Next
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        Assert.Equal(1, New CustomMediaInfoDLL().Open(Song))
     End Sub
 
     <Fact>
@@ -42,6 +49,8 @@ Public Class MediaInfoTests
         Assert.False(DataInformation.MediaInformation.OpenCloseMediaLibrary(False))
         Assert.True(DataInformation.MediaInformation.GetAudioInfo(Media.Mp3("Song.mp3", 3)))
         Assert.Equal("MP3 - Bitrate: 128000 Channel: Stereo Frequency: 44100 Duration: 00:00:03", DataInformation.MediaInformation.AUD.FormString)
+        ' A file the library cannot open goes to MCI, which cannot open it either.
+        Assert.False(DataInformation.MediaInformation.GetAudioInfo(Path.Combine(Media.Folder, "Missing.wav")))
     End Sub
 
     <Fact>

@@ -150,7 +150,8 @@ Public Class TagTests
         Assert.False(IDTagger.ParseArtistTitle("Song.mp3").Present)
         Dim Tagger As New IDTagger
         Assert.Equal({0, 17, 147}, {Tagger.GetGenreByte("Blues"), Tagger.GetGenreByte("Rock"), Tagger.GetGenreByte("Synthpop")})
-        Assert.Throws(Of OverflowException)(Function() Tagger.GetGenreByte("rock"))
+        ' Any letter case; a name not in the list is ID3's "no genre".
+        Assert.Equal({17, 255}, {Tagger.GetGenreByte("rock"), Tagger.GetGenreByte("No such genre")})
     End Sub
 
     Private Shared Function Chunk(ByVal Name As String, ByVal Data As Byte()) As Byte()
@@ -169,14 +170,24 @@ Public Class TagTests
             Assert.Equal({17, 7}, {.Genre, .Track})
         End With
 
-        Dim Frame As Func(Of String, String, Byte()) = Function(Id, Value) Field(Id, 4).Concat({0, 0, 0, CByte(Value.Length + 1), 0, 0, 0}).Concat(Field(Value, Value.Length)).ToArray()
-        Dim Id3 As Byte() = Field("ID3", 3).Concat({3, 0, 0, 0, 0, 1, 0}).Concat(Frame("TIT2", "Other Title")).Concat(Frame("TALB", "Record")).
-            Concat(Frame("TXXX", "Composer" & ChrW(0) & "Writer")).Concat(Frame("WXXX", "skipped")).Concat(New Byte(9) {}).ToArray()
+        ' ID3v2.3 frame sizes are plain big-endian numbers (a copyright of 300 bytes here); text is
+        ' Latin-1, or UTF-16 after its byte order mark.
+        Dim Frame As Func(Of String, Byte(), Byte()) = Function(Id, Data) Field(Id, 4).Concat(BitConverter.GetBytes(Data.Length).Reverse()).Concat({0, 0}).Concat(Data).ToArray()
+        Dim Latin As Func(Of String, Byte()) = Function(Value) {CByte(0)}.Concat(Field(Value, Value.Length)).ToArray()
+        Dim Id3 As Byte() = Field("ID3", 3).Concat({3, 0, 0, 0, 0, 1, 0}).Concat(Frame("TIT2", Latin("Other Title"))).Concat(Frame("TALB", Latin("Record"))).
+            Concat(Frame("TXXX", Latin("Composer" & ChrW(0) & "Writer"))).Concat(Frame("WXXX", Latin("skipped"))).Concat(Frame("TCOP", Latin(New String("c"c, 299)))).
+            Concat(Frame("TPE1", New Byte() {1, &HFF, &HFE}.Concat(Text.Encoding.Unicode.GetBytes("Bänd")).ToArray())).Concat(New Byte(9) {}).ToArray()
         IDTagger.ResetTags()
         Call New WAV().GetWAVTag(Media.Wav("Id3.wav", 0.1, Chunks:=Chunk("id3 ", Id3)))
         With IDTagger.TagsData.V2
-            Assert.Equal({"Other Title", "Record", "Writer", Nothing}, {.Title, .Album, .Composer, .URL})
+            Assert.Equal({"Other Title", "Record", "Writer", Nothing, New String("c"c, 299), "Bänd"}, {.Title, .Album, .Composer, .URL, .Copyright, .Artist})
         End With
+
+        ' A missing file gives no tags, and the read ends.
+        IDTagger.ResetTags()
+        Dim Missing As Task = Task.Run(Sub() Call New WAV().GetWAVTag(Path.Combine(Media.Folder, "Missing.wav")))
+        Assert.True(Missing.Wait(5000))
+        Assert.False(IDTagger.TagsData.V2.Present)
     End Sub
 
     <Fact>

@@ -3,11 +3,12 @@
    renderer and are not rebuilt: each open device keeps the facts of its file, read through
    Debian's libmediainfo (length, channels, bits per sample, frame size and rate; a sequencer's
    MIDI file's length from Debian's libsmf, as libmediainfo gives none), a clock that
-   play, pause and seek move, and its volumes; nothing is heard or shown. The cdaudio device plays
-   the disc of kernel32's stand-in CD drive (cdtoc.h): its tracks and their starts, TMSF seeks and
-   millisecond positions counted from the start of the disc. Mono hands the strings over as UTF-8.
-   Replies are written to the caller's buffer; a failed command leaves it empty and returns an MCI
-   error code, whose text mciGetErrorStringA gives. */
+   play, pause and seek move, its volumes and whether its video is on; nothing is heard or
+   shown. The cdaudio device plays the disc of kernel32's stand-in CD drive (cdtoc.h): its
+   tracks and their starts, TMSF seeks and millisecond positions counted from the start of the
+   disc. Mono hands the strings over as UTF-8. Replies are written to the caller's buffer; a
+   failed command leaves it empty and returns an MCI error code, whose text mciGetErrorStringA
+   gives. */
 #include <math.h>
 #include <stdint.h>
 #include <string.h>
@@ -68,7 +69,7 @@ struct device {
     enum mode mode;
     double from, to;                      /* ms: where the clock started, where play stops */
     struct timespec started;
-    int volume, left_volume, right_volume, left_on, right_on;
+    int volume, left_volume, right_volume, left_on, right_on, video_on;
 };
 
 #define MAX_DEVICES 64
@@ -273,7 +274,7 @@ static int open_device(char **w, int n)
     snprintf(d->alias, sizeof d->alias, "%s", alias);
     snprintf(d->type, sizeof d->type, "%s", type);
     d->volume = d->left_volume = d->right_volume = 1000;
-    d->left_on = d->right_on = 1;
+    d->left_on = d->right_on = d->video_on = 1;
     d->from = d->to = start_ms(d);
     d->id = ++last_id;
     return 0;
@@ -302,8 +303,12 @@ static int set(struct device *d, char **w, int n)
             d->right_on = on;
         return is(w[3], "all") || is(w[3], "left") || is(w[3], "right") ? 0 : ERR_UNRECOGNIZED_KEYWORD;
     }
-    if (n >= 4 && is(w[2], "video"))
-        return d->width ? 0 : ERR_UNSUPPORTED_FUNCTION;
+    if (n >= 4 && is(w[2], "video")) {
+        if (!d->width)
+            return ERR_UNSUPPORTED_FUNCTION;
+        d->video_on = is(w[3], "on");
+        return 0;
+    }
     return ERR_UNRECOGNIZED_KEYWORD;
 }
 
@@ -348,6 +353,8 @@ static int status(struct device *d, char **w, int n, char *reply, size_t size)
         snprintf(reply, size, "%d", d->volume);
     else if ((is(item, "left") || is(item, "right")) && is(second, "volume"))
         snprintf(reply, size, "%d", is(item, "left") ? d->left_volume : d->right_volume);
+    else if (is(item, "video") && d->width)
+        snprintf(reply, size, "%s", d->video_on ? "on" : "off");
     else if (is(item, "audio"))
         snprintf(reply, size, "%s", d->left_on || d->right_on ? "on" : "off");
     else if (is(item, "speed"))
@@ -405,8 +412,12 @@ static int command(char **w, int n, char *reply, size_t size)
         memset(devices, 0, sizeof devices);
         return 0;
     }
-    if (is(w[0], "set") && is(w[1], "all"))
+    if (is(w[0], "set") && is(w[1], "all")) {
+        for (int i = 0; i < MAX_DEVICES; i++)
+            if (devices[i].id && devices[i].width)
+                set(&devices[i], w, n);
         return 0;
+    }
     struct device *d = find(w[1]);
     if (!d)
         return ERR_INVALID_DEVICE_NAME;

@@ -97,9 +97,10 @@ Public Class IDTagger
     }
 
     Public Function GetGenreByte(ByVal Genre As String) As Byte
-        ' Array.IndexOf compares with String.Equals, so Option Compare Text does not make this
-        ' lookup case-insensitive; "Blues" gives 0 and "Rock" gives 17.
-        Return CByte(Array.IndexOf(Of String)(genres, Genre))
+        ' Letter case is ignored, so "Blues" gives 0 and "rock" 17; a name not in the list gives
+        ' 255, ID3's "no genre".
+        Dim Index As Integer = Array.FindIndex(genres, Function(Name) String.Equals(Name, Genre, StringComparison.OrdinalIgnoreCase))
+        Return If(Index < 0, CByte(255), CByte(Index))
     End Function
 
     Public Function GetTagInfo(ByVal AudioFilePath As String, ByVal SomeTagVersion As TagVersionEnum) As Boolean
@@ -127,6 +128,8 @@ Public Class IDTagger
 
                 Dim aMP3Tag As New MP3Tag()
                 aMP3Tag.WriteMP3Tag(AudioFilePath, SomeTagVersion)
+                ' True only when the write raised no error.
+                SetTagInfo = Err.Number = 0
                 aMP3Tag = Nothing
 
         End Select

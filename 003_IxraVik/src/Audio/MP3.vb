@@ -147,9 +147,8 @@ Public Class MP3
 
         Dim FS As System.IO.FileStream
         Try
-            ' FileMode.Open without a FileAccess asks for read-write access, so a read-only file
-            ' fails here.
-            FS = New System.IO.FileStream(FileName, IO.FileMode.Open)
+            ' Read access only, so a read-only file or one another program holds open can be read.
+            FS = New System.IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
 
             If FS.CanRead Then
                 FS.Position = 0
@@ -427,24 +426,26 @@ Public Class MP3
     ''' the file.
     ''' </summary>
     Public Sub SetID3v1Tag(ByVal FileName As String)
-        Dim fs As New System.IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
-        Dim zzr As New System.IO.BinaryReader(fs)
+        ' Using closes the file also when a step fails, such as the seek in a file under 128 bytes.
+        Using fs As New System.IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
+            Dim zzr As New System.IO.BinaryReader(fs)
 
-        fs.Seek(-128, IO.SeekOrigin.End)
+            fs.Seek(-128, IO.SeekOrigin.End)
 
-        Byty = zzr.ReadBytes(3)
-        Tempstring = CvtByteToString()
-        If Tempstring.ToUpper = "TAG" Then
-            ' Steps back over the 3 marker bytes just read, so the write replaces them.
-            fs.Seek(-3, IO.SeekOrigin.Current)
-        Else
-            fs.Seek(0, IO.SeekOrigin.End)
-        End If
-        Dim zzw As New System.IO.BinaryWriter(fs)
-        zzw.Write(ID3v1Bytes())
-        zzw.Flush()
-        zzw.Close()
-        zzr.Close()
+            Byty = zzr.ReadBytes(3)
+            Tempstring = CvtByteToString()
+            If Tempstring.ToUpper = "TAG" Then
+                ' Steps back over the 3 marker bytes just read, so the write replaces them.
+                fs.Seek(-3, IO.SeekOrigin.Current)
+            Else
+                fs.Seek(0, IO.SeekOrigin.End)
+            End If
+            Dim zzw As New System.IO.BinaryWriter(fs)
+            zzw.Write(ID3v1Bytes())
+            zzw.Flush()
+            zzw.Close()
+            zzr.Close()
+        End Using
     End Sub
 
     ''' <summary>

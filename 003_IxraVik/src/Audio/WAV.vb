@@ -131,12 +131,15 @@ Public Class WAV
                 If ReadFourCC() = "RIFF" Then
 
                 Else
-                    ' Under On Error Resume Next this Throw does not leave the method. Execution
-                    ' goes on with the next line.
-                    Throw New Exception("Not A Riff")
+                    ' Not a RIFF file: nothing in it is read as tags.
+                    RIFFfile.Close()
+                    Return False
                 End If
                 ' The size is little-endian: bytes 24 08 00 00 give 36 + 8*256 = 2084.
                 RIFFLength = RIFFfile.ReadByte + RIFFfile.ReadByte * 256.0 + RIFFfile.ReadByte * 65536.0 + RIFFfile.ReadByte * 16777216.0
+            Else
+                ' No file, no stream: the chunk loop below would never end.
+                Return False
             End If
 
             ' The form type follows the size field and is stored without being checked.
@@ -196,9 +199,9 @@ Public Class WAV
                         Dim ID3End As Long = Math.Min(RF.StartOfData + RF.Length, RIFFfile.Length)
                         Do While RIFFfile.Position < ID3End
                             Dim TAGNAME As String = ReadFourCC()
-                            ' Frame size as read here: four bytes, big-endian, 7 bits each. For
-                            ' example, 00 00 02 01 gives 2*128 + 1 = 257.
-                            Dim DataLen As Long = ReadDWordRevProtected()
+                            ' An ID3v2.3 frame size is a plain 32-bit big-endian number. For
+                            ' example, 00 00 02 01 gives 2*256 + 1 = 513.
+                            Dim DataLen As Long = RIFFfile.ReadByte * 16777216.0 + RIFFfile.ReadByte * 65536.0 + RIFFfile.ReadByte * 256.0 + RIFFfile.ReadByte
                             ' These two bytes are the frame flags and are skipped.
                             RIFFfile.ReadByte()
                             RIFFfile.ReadByte()
@@ -282,8 +285,8 @@ Public Class WAV
                 B = RIFFfile.ReadByte
                 UNICODE = True
                 ' Only the second order-mark byte decides which byte of each pair is treated as
-                ' the high byte.
-                If B = &HFE Then
+                ' the high byte: FE FF is big-endian, FF FE little-endian.
+                If B = &HFF Then
                     Unicode_type = True
                 Else
                     Unicode_type = False

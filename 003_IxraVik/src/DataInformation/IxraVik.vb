@@ -367,7 +367,11 @@ Namespace DataInformation
                 openedHere = True
             End If
             Dim Ext As Helper.AudioFileTypesEnum = Helper.TranslateExtToFileType(AudioFilePath)
-            md.Open(AudioFilePath)
+            ' A file the library cannot open goes to MCI instead.
+            If md.Open(AudioFilePath) = 0 Then
+                If openedHere Then OpenCloseMediaLibrary(False)
+                GoTo MciRoute
+            End If
             md.Option_("Complete_Get", "")
             md.Option_("Internet", "NO")
             AUD.FormString = md.Inform()

@@ -31,7 +31,7 @@ Public Class LyricsCovers
         End If
         If Audio.IDTagger.TagsData.V2.Lyrics = "" Then
             RegIsTrue = True
-            If CBool(ValraBex.Reg.GetValue(RegIsTrue, "Options\Media", "LyricsShared", False)) And GetFrom = WhereGetData.AllUserSet Or (GetFrom And WhereGetData.LyricsLibrary) <> 0 Then
+            If CBool(ValraBex.Reg.GetValue(RegIsTrue, "Options\Media", "LyricsShared", False)) And GetFrom = WhereGetData.AllUserSet Or (GetFrom And WhereGetData.SharedLyrics) <> 0 Then
                 'Lyrics from MediaLyrics DB
                 GetLyricsFromLyricsDB(MediaFilePath)
             End If
@@ -47,7 +47,7 @@ Public Class LyricsCovers
         'Pictures first checks
         If Audio.IDTagger.TagsData.V2.ArtistPictures.Length = 0 Then
             RegIsTrue = True
-            If CBool(ValraBex.Reg.GetValue(RegIsTrue, "Options\Media", "LibraryPicturesConnect", False)) And GetFrom = WhereGetData.AllUserSet Or (GetFrom And WhereGetData.LyricsMP3) <> 0 Then
+            If CBool(ValraBex.Reg.GetValue(RegIsTrue, "Options\Media", "LibraryPicturesConnect", False)) And GetFrom = WhereGetData.AllUserSet Or (GetFrom And WhereGetData.PicturesLibrary) <> 0 Then
                 'Pictures from media library files 
                 GetDataHML(MediaFilePath, "", "", 1, False, False)
             End If
@@ -60,8 +60,8 @@ Public Class LyricsCovers
             End If
         End If
 
-        ' The tag step runs while either lyrics or pictures are still missing, and may replace
-        ' both.
+        ' The tag step runs while either lyrics or pictures are still missing, and fills in what
+        ' the earlier sources did not find.
         If Audio.IDTagger.TagsData.V2.ArtistPictures.Length = 0 Or Audio.IDTagger.TagsData.V2.Lyrics = "" Then
             RegIsTrue = True
             Dim OptVal1 As Boolean = CBool(ValraBex.Reg.GetValue(RegIsTrue, "Options\Media", "LyricsMP3", False)) And GetFrom = WhereGetData.AllUserSet
@@ -387,8 +387,8 @@ Public Class LyricsCovers
             ThePicture = System.IO.Path.ChangeExtension(ThePicture, ValidExt(J))
             If My.Computer.FileSystem.FileExists(ThePicture) Then
                 GotPictureToo = True
-                ' A Bitmap built from a path keeps the file open while the Bitmap lives.
-                Audio.IDTagger.TagsData.V2.ArtistPictures(Audio.IDTagger.TagsData.V2.ArtistPictures.Length - 1) = New Bitmap(ThePicture)
+                ' Read from the file's bytes, so the file is not held open while the Bitmap lives.
+                Audio.IDTagger.TagsData.V2.ArtistPictures(Audio.IDTagger.TagsData.V2.ArtistPictures.Length - 1) = New Bitmap(New MemoryStream(File.ReadAllBytes(ThePicture)))
                 ReDim Preserve Audio.IDTagger.TagsData.V2.ArtistPictures(Audio.IDTagger.TagsData.V2.ArtistPictures.Length)
             End If
         Next
@@ -405,11 +405,19 @@ Public Class LyricsCovers
         'Fetch the pictures from MP3 file
         On Error Resume Next
         Dim GetTag As New Audio.IDTagger
-        ' A failed tag read also clears lyrics and pictures found by the earlier sources.
+        ' The tag read starts from empty tags, so what the earlier sources found is kept aside
+        ' and put back where the tag gives none.
+        Dim Found As Audio.IDTagger.TagV2Struct = Audio.IDTagger.TagsData.V2
         If Not GetTag.GetTagInfo(FilePath, Audio.IDTagger.TagVersionEnum.V2) Then
             Audio.IDTagger.TagsData.V2.Lyrics = ""
             Audio.IDTagger.TagsData.V2.ArtistPictures = Nothing
         End If
+        With Audio.IDTagger.TagsData.V2
+            If .Lyrics = "" Then .Lyrics = Found.Lyrics
+            If .ArtistPictures Is Nothing OrElse .ArtistPictures.Length = 0 Then .ArtistPictures = Found.ArtistPictures
+            If .AlbumCoverSmall Is Nothing Then .AlbumCoverSmall = Found.AlbumCoverSmall
+            If .AlbumCoverBig Is Nothing Then .AlbumCoverBig = Found.AlbumCoverBig
+        End With
         GetTag = Nothing
     End Sub
 
@@ -422,11 +430,8 @@ Public Class LyricsCovers
         LyricsLibrary = 2
         SharedLyrics = 4
         LyricsDisk = 8
-        ''' <summary>
-        ''' LyricsMP3 and PicturesLibrary share 16, so a test for either bit also matches the other.
-        ''' </summary>
         LyricsMP3 = 16
-        PicturesLibrary = 16
+        PicturesLibrary = 128
         PicturesDisk = 32
         PicturesMP3 = 64
     End Enum

@@ -210,7 +210,8 @@ Public Class MixerControlling
 
             waveOutGetDevCaps(Count, lpCaps, Marshal.SizeOf(GetType(WaveOutCaps)))
 
-            AudioDevs.Add(New String(lpCaps.szPname).Remove(New String(lpCaps.szPname).IndexOf(ChrW(0))).Trim)
+            ' The name up to its NUL, if the marshalled string still holds one.
+            AudioDevs.Add(lpCaps.szPname.Split(ChrW(0))(0).Trim)
 
         Next
 

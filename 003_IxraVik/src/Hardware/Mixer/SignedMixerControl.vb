@@ -34,10 +34,14 @@ Public Class SignedMixerControl
             mixerControlDetails.paDetails = Marshal.AllocHGlobal(Marshal.SizeOf(Me.signedDetails))
             ' False because the new buffer holds no earlier structure to release.
             Marshal.StructureToPtr(Me.signedDetails, mixerControlDetails.paDetails, False)
-            MmException.[Try](MixerInterop.mixerSetControlDetails(mixerHandle, _
-              mixerControlDetails, MixerFlags.Mixer Or mixerHandleType), _
-              "mixerSetControlDetails")
-            Marshal.FreeHGlobal(mixerControlDetails.paDetails)
+            ' The buffer is freed also when the set fails and MmException.Try throws.
+            Try
+                MmException.[Try](MixerInterop.mixerSetControlDetails(mixerHandle, _
+                  mixerControlDetails, MixerFlags.Mixer Or mixerHandleType), _
+                  "mixerSetControlDetails")
+            Finally
+                Marshal.FreeHGlobal(mixerControlDetails.paDetails)
+            End Try
         End Set
     End Property
 
