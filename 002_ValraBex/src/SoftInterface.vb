@@ -43,16 +43,16 @@ Public Class SoftInterface
                 WindowPositions(GenForma, True, AllPositions)
                 Return FormWindowState.Normal
             Case Else
-                Dim GlobalBool1 As Boolean = True, LocalBool1 As Boolean = False, LocalBool2 As Boolean = True
+                Dim GlobalBool1 As Boolean = True, WindowMode As Boolean = False, Tabbed As Boolean = True
                 ' A stored value that does not convert to Boolean raises an error that is skipped,
-                ' so LocalBool1 keeps its initial False here.
-                LocalBool1 = Reg.GetValue(GlobalBool1, "Options\WindowsModes", GenForma.Name, "False")
+                ' so WindowMode keeps its initial False here.
+                WindowMode = Reg.GetValue(GlobalBool1, "Options\WindowsModes", GenForma.Name, "False")
                 GlobalBool1 = True
-                LocalBool2 = Reg.GetValue(GlobalBool1, "Interface", "Tabbed", True)
+                Tabbed = Reg.GetValue(GlobalBool1, "Interface", "Tabbed", True)
                 ' A form is restored when it has its own flag set or when the interface is not
                 ' tabbed, and it is then reported Maximized. Every other form gets Minimized and
                 ' no position restore.
-                If LocalBool1 Or (Not LocalBool2) Then
+                If WindowMode Or (Not Tabbed) Then
                     WindowPositions(GenForma, True, AllPositions)
                     Return FormWindowState.Maximized
                 End If
@@ -68,15 +68,15 @@ Public Class SoftInterface
                 WindowPositions(GenForma, False, AllPositions)
             Case Else
 
-                Dim GlobalBool1 As Boolean = True, LocalBool1 As Boolean = True, LocalBool2 As Boolean = True
+                Dim GlobalBool1 As Boolean = True, WindowMode As Boolean = True, Tabbed As Boolean = True
                 ' Here the initial value is True, so an unreadable per-form flag still leads to
                 ' saving.
-                LocalBool1 = Reg.GetValue(GlobalBool1, "Options\WindowsModes", GenForma.Name, "False")
+                WindowMode = Reg.GetValue(GlobalBool1, "Options\WindowsModes", GenForma.Name, "False")
                 GlobalBool1 = True
-                LocalBool2 = Reg.GetValue(GlobalBool1, "Interface", "Tabbed", True)
+                Tabbed = Reg.GetValue(GlobalBool1, "Interface", "Tabbed", True)
                 ' Saving runs when the per-form flag or Tabbed is set, which is a different test
                 ' from the one in WinSetIn.
-                If (LocalBool1 Or LocalBool2) = True Then
+                If (WindowMode Or Tabbed) = True Then
                     WindowPositions(GenForma, False, AllPositions)
                 End If
         End Select
@@ -85,21 +85,21 @@ Public Class SoftInterface
     Public Shared Sub WinFull(ByVal GlbForm As Form, Optional ByVal MakeVisible As Boolean = True)
         On Error Resume Next
         GlbForm.FormBorderStyle = Windows.Forms.FormBorderStyle.None
-        Dim GlobalBool1 As Boolean = True, LocalBool1 As String = Reg.GetValue(GlobalBool1, "Options\WindowsModes", "FullScreenMonitor", "Primary"), LocalMonitor As Screen
+        Dim GlobalBool1 As Boolean = True, LocalMonitorX As String = Reg.GetValue(GlobalBool1, "Options\WindowsModes", "FullScreenMonitor", "Primary"), LocalMonitor As Screen
         Dim I As Integer
-        If LocalBool1 = "Primary" Then
+        If LocalMonitorX = "Primary" Then
             LocalMonitor = Screen.PrimaryScreen
         Else
             LocalMonitor = Screen.FromHandle(Helper.ProcessorHwnd)
         End If
         ' With a single monitor the stored name is ignored.
         If (Screen.AllScreens.Length > 1) Then
-            If (LocalBool1 > "") And (LocalBool1 <> "Primary") Then
+            If (LocalMonitorX > "") And (LocalMonitorX <> "Primary") Then
                 For I = 0 To Screen.AllScreens.Length - 1
                     ' The match is a case-insensitive substring of the device name, and the first
                     ' screen found wins. For example, "DISPLAY2" also matches "\\.\DISPLAY21" if
                     ' that screen is listed first in AllScreens.
-                    If InStr(Screen.AllScreens(I).DeviceName, LocalBool1) > 0 Then
+                    If InStr(Screen.AllScreens(I).DeviceName, LocalMonitorX) > 0 Then
                         LocalMonitor = Screen.AllScreens(I)
                         Exit For
                     End If
@@ -327,8 +327,7 @@ Public Class SoftInterface
                 SetWindowPos(.Handle.ToInt32, LactivateMode, 0, 0, 0, 0, SWP_SHOWWINDOW + SWP_NOSIZE + SWP_NOMOVE)
             Else
                 .BringToFront()
-                ' 64 is SWP_SHOWWINDOW (&H40) written as a plain number.
-                SetWindowPos(.Handle.ToInt32, LactivateMode, 0, 0, 0, 0, SWP_NOSIZE + 64 + SWP_NOMOVE)
+                SetWindowPos(.Handle.ToInt32, LactivateMode, 0, 0, 0, 0, SWP_NOSIZE + SWP_SHOWWINDOW + SWP_NOMOVE)
             End If
         End With
     End Sub
