@@ -28,14 +28,14 @@ Public Class MediaLoadChecker
 
     Private Shared Function IsMediaInDisc() As Boolean
         On Error Resume Next
-        Dim authormedia As Boolean
+        Dim MediaPresent As Boolean
         If CDRomHandle <> -1 AndAlso CDRomHandle <> Nothing Then
             Dim bytesReturned As UInteger = 0
             If Declarations.DeviceIoControl(CDRomHandle, 2967552, IntPtr.Zero, Nothing, IntPtr.Zero, Nothing, bytesReturned, IntPtr.Zero) <> 0 Then
-                authormedia = True
+                MediaPresent = True
             End If
         End If
-        Return authormedia
+        Return MediaPresent
     End Function
 
 

@@ -171,14 +171,14 @@ Public Class ScannerCD
                 r.PlayTime = TimeSpan.FromSeconds(Math.Round(duration)).ToString
                 r.FileName = tr.Title
                 ' Untitled tracks are named by number, e.g. "Track3".
-                If r.FileName = "" Then r.FileName = "Track" & CByte(i)
+                If r.FileName = "" Then r.FileName = "Track" & i
                 r.Track = CByte(i)
                 r.Other = tr.ExtendedData
                 r.Duration = duration
                 ' 75 frames per second, e.g. 200 s gives 15000 frames.
                 r.FormatString = "CD Track: Stereo 44100 Khz, Frames: " & duration * 75
                 ' Track i is paired with the i-th root entry of the drive by position alone.
-                r.Location = CStr(CDFiles(i - 1))
+                r.Location = CDFiles(i - 1)
                 CDDTable.AddCDGrabberRow(r)
             Next
             RaiseMyEvent(9, 1, 40, nArtist & " - " & nAlbum, 0, "", "", "", "", 0, 0)
@@ -222,7 +222,6 @@ Public Class ScannerCD
             Me.QueryServer(CDPath)
         Else
             Dim CDTracks As New CDInfo
-            CDTracks = New CDInfo
             CDTracks.GetCDTracks(CDPath)
             CDTracks = Nothing
 
