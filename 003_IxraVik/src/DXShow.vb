@@ -46,12 +46,12 @@ Public Class DXShow
             End If
             Return True
         End Function
-        Public Sub SetMute(Miute As Boolean)
+        Public Sub SetMute(Mute As Boolean)
             Dim hr As Integer = 0
             If graphBuilder Is Nothing OrElse basicAudio Is Nothing Then Exit Sub
             ' The current level is read back into currentVolume before silencing, so unmuting
             ' restores it; a level already silent (a second mute) keeps the one saved before.
-            If Miute Then
+            If Mute Then
                 Dim Level As Integer
                 hr = basicAudio.get_Volume(Level)
                 If Level <> VolumeSilence Then currentVolume = Level
@@ -173,7 +173,6 @@ Public Class DXShow
             ' whole seconds.
             AUD.Duration = dblVar * 1000
             AUD.TimeLength = TimeSpan.FromSeconds(Math.Round(AUD.Duration / 1000)).ToString
-            Dim FnExt = UCase(Path.GetExtension(FileName)).Remove(0, 1)
             ' Bitrate, channel and frequency parts appear only when set. With no extension,
             ' Remove(0, 1) raises an error that On Error Resume Next skips, so FormString is not
             ' assigned.
@@ -193,11 +192,11 @@ Public Class DXShow
                     RaiseEvent Connection(ConnectionTypes.Dane, 0, 0, 0, "Bookmarks", AddData)
                     If Not CBool(AddData) Then
                         PlayerStop()
-                        RaiseEvent Connection(CType(20, ConnectionTypes), 58, 0, 0, "MainError", 0)
-                        RaiseEvent Connection(CType(5, ConnectionTypes), 58, 0, 0, "", 0)
+                        RaiseEvent Connection(ConnectionTypes.Dane, 58, 0, 0, "MainError", 0)
+                        RaiseEvent Connection(ConnectionTypes.ErrorExc, 58, 0, 0, "", 0)
                         Return False
                     Else
-                        RaiseEvent Connection(CType(20, ConnectionTypes), 58, 0, 0, "BarInfo", 0)
+                        RaiseEvent Connection(ConnectionTypes.Dane, 58, 0, 0, "BarInfo", 0)
                     End If
                 End If
             End If
@@ -299,7 +298,6 @@ Public Class DXShow
             ' Same milliseconds as in PlayerStart.
             AUD.Duration = dblVar * 1000
             AUD.TimeLength = TimeSpan.FromSeconds(Math.Round(AUD.Duration / 1000)).ToString
-            Dim FnExt = UCase(Path.GetExtension(FileName)).Remove(0, 1)
             ConstructFormString(TranslateExtToFileType(FileName))
         End Sub
     End Class
@@ -309,36 +307,36 @@ Public Class DXShow
             ' The first audio renderer is the fallback. If the list is empty, the indexing error
             ' is skipped and Nothing is returned, and PlayerStart then adds no renderer.
             Dim AudioDevices = DsDevice.GetDevicesOfCat(FilterCategory.AudioRendererCategory)
-            Dim DevicePath = AudioDevices(0)
+            Dim SoundCard = AudioDevices(0)
             For Each device As DsDevice In AudioDevices
                 ' Picks the first renderer whose DevicePath contains the configured device text,
                 ' ignoring case.
                 If InStr(device.DevicePath, SoundCardCurrentAudioDevice, CompareMethod.Text) > 0 Then
-                    DevicePath = device
+                    SoundCard = device
                     Exit For
                 End If
             Next
-            Return DevicePath
+            Return SoundCard
         End Function
         Public Function GetDefaultCardDevice() As PRIBENIXData.SoundCardsRow
             On Error Resume Next
-            Dim AudioDevices As PRIBENIXData.SoundCardsRow
+            Dim DefaultCard As PRIBENIXData.SoundCardsRow
             Dim tmpRow As PRIBENIXData.SoundCardsRow
             For Each tmpRow In SoundCardTable.Rows
                 ' Returns Nothing when no row's description contains "Default WaveOut Device".
                 If InStr(tmpRow.Description, "Default WaveOut Device", CompareMethod.Text) > 0 Then
-                    AudioDevices = tmpRow
+                    DefaultCard = tmpRow
                     Exit For
                 End If
             Next
-            Return AudioDevices
+            Return DefaultCard
         End Function
         Public Function IsDefaultCardDevice(UniqueID As String) As Boolean
             On Error Resume Next
-            Dim AudioDevices = GetDefaultCardDevice()
+            Dim DefaultCard = GetDefaultCardDevice()
             ' With no default row, reading UniqueID errors and is skipped, and the function
             ' returns False.
-            If AudioDevices.UniqueID = UniqueID Then
+            If DefaultCard.UniqueID = UniqueID Then
                 Return True
             End If
         End Function
@@ -353,20 +351,20 @@ Public Class DXShow
 
             SoundCardTable.Rows.Clear()
             Dim AudioDevices = DsDevice.GetDevicesOfCat(FilterCategory.AudioRendererCategory)
-            Dim lvi As PRIBENIXData.SoundCardsRow
+            Dim CardRow As PRIBENIXData.SoundCardsRow
             Dim Index As Byte
             For Each device As DsDevice In AudioDevices
                 ' Only DirectSound renderers and the default WaveOut device are listed. Index
                 ' counts from 0 in enumeration order.
                 If InStr(device.Name, "DirectSound:", CompareMethod.Text) > 0 Or InStr(device.Name, "Default WaveOut Device", CompareMethod.Text) > 0 Then
-                    lvi = SoundCardTable.NewSoundCardsRow
-                    lvi.Index = Index
+                    CardRow = SoundCardTable.NewSoundCardsRow
+                    CardRow.Index = Index
                     Index += 1
-                    lvi.Description = Replace(device.Name, "DirectSound:", "", 1, -1, CompareMethod.Text)
+                    CardRow.Description = Replace(device.Name, "DirectSound:", "", 1, -1, CompareMethod.Text)
                     ' DevicePath is stored as UniqueID, the value IsDefaultCardDevice and
                     ' FindSoundCardRow compare against.
-                    lvi.UniqueID = device.DevicePath
-                    SoundCardTable.Rows.Add(lvi)
+                    CardRow.UniqueID = device.DevicePath
+                    SoundCardTable.Rows.Add(CardRow)
                 End If
             Next
         End Sub
