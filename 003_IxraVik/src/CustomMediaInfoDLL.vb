@@ -95,7 +95,6 @@ Public Class CustomMediaInfoDLL
             IsOpenedMD = True
             Handle = MediaInfo_New()
         Catch ex As Exception
-            Dim ErrMsg As String = ex.Message
             IsOpenedMD = False
         End Try
     End Sub
@@ -127,13 +126,11 @@ Public Class CustomMediaInfoDLL
     ''' </summary>
     Public Function GetInfo(ByVal StreamKind As StreamKind, ByVal StreamNumber As Integer, ByVal Parameter As Integer, Optional ByVal KindOfInfo As InfoKind = InfoKind.Text) As String
         On Error Resume Next
-        Dim a As String = PtrToStringUni(MediaInfo_GetI(Handle, StreamKind, StreamNumber, Parameter, KindOfInfo))
-        Return a
+        Return PtrToStringUni(MediaInfo_GetI(Handle, StreamKind, StreamNumber, Parameter, KindOfInfo))
     End Function
     Public Function GetInfo(ByVal StreamKind As StreamKind, ByVal StreamNumber As Integer, ByVal Parameter As String, Optional ByVal KindOfInfo As InfoKind = InfoKind.Text, Optional ByVal KindOfSearch As InfoKind = InfoKind.Name) As String
         On Error Resume Next
-        Dim a As String = PtrToStringUni(MediaInfo_Get(Handle, StreamKind, StreamNumber, Parameter, KindOfInfo, KindOfSearch))
-        Return a
+        Return PtrToStringUni(MediaInfo_Get(Handle, StreamKind, StreamNumber, Parameter, KindOfInfo, KindOfSearch))
     End Function
     ''' <summary>
     ''' Returns the raw native pointer without copying it into a string.

@@ -43,11 +43,11 @@ Namespace DataInformation
             Dim This As DataTable
             Dim extractfrom As String
             Dim str As String
-            Dim Audio As Boolean
+            Dim CustomTypFound As Boolean
             Dim i As Integer
             Dim ii As Integer
-            Dim imt As Boolean
-            Dim vmt As Boolean
+            Dim AudioExtension As Boolean
+            Dim VideoExtension As Boolean
             str = IO.Path.GetFileNameWithoutExtension(SongTitle)
             ' The extracted text is removed from the name so the title lookup uses the rest. It is
             ' kept to select a Typ later.
@@ -95,53 +95,52 @@ Namespace DataInformation
             FullLyrics = ""
 
             Typ = ""
-            Audio = False
-            Dim br As Boolean = False
-            Dim vr As Boolean = False
-            imt = False
+            CustomTypFound = False
+            Dim AudioRows As Boolean = False
+            Dim VideoRows As Boolean = False
+            AudioExtension = False
             ' InStr is a substring test, case-insensitive through CompareMethod.Text. A shorter
             ' extension that is part of a listed one also matches.
             If InStr(".mp3 .mp1 .mp2 .wav .ogg .aiff .aifc .au .wma .m4a .flac .aac .ac3 .wv .it .xm .s3m .mod .mtm .umx .mo3 .cda .mid .raw .mpa .g729 .g726 .g723 .g721 .gsm .vox .mpc .mp+ .mpga .amr .ra", Path.GetExtension(SongTitle), CompareMethod.Text) > 0 Then
-                imt = True
+                AudioExtension = True
             End If
-            vmt = False
+            VideoExtension = False
             If InStr(".mpg .mpeg .asf .avi .wmv .swf .mov .vob .mp4 .ifo .flv .f4v .3gp .qt .mkv .rm .ram .ogm .mxf .mj2 .mts .mt2s .ts", Path.GetExtension(SongTitle), CompareMethod.Text) > 0 Then
-                vmt = True
+                VideoExtension = True
             End If
             str = ""
 
             ' Choice of lyric set. A row Typ other than audio or video that occurs inside
             ' extractfrom wins at once and stops the scan. Otherwise audio rows are used if the
-            ' extension is an audio one, then video rows, else "general". Audio here only flags
-            ' that such a Typ was found.
+            ' extension is an audio one, then video rows, else "general".
             For ii = 0 To This.Rows.Count - 1
                 Typ = LCase(CStr(This.Rows(ii)("Typ")))
 
                 Select Case Typ
                     Case "video"
-                        If Not vmt Then Continue For
-                        vr = True
+                        If Not VideoExtension Then Continue For
+                        VideoRows = True
                     Case "audio"
-                        If Not imt Then Continue For
-                        br = True
+                        If Not AudioExtension Then Continue For
+                        AudioRows = True
                     Case Else
                         ' With an empty extractfrom, InStr returns 0, so no custom Typ can be
                         ' picked.
                         If InStr(LCase(extractfrom), Typ, CompareMethod.Text) > 0 Then
-                            Audio = True
+                            CustomTypFound = True
                             str = Typ
                             Exit For
                         End If
                 End Select
             Next
 
-            If Audio Then
+            If CustomTypFound Then
                 Typ = str
             Else
-                If br Then
+                If AudioRows Then
                     Typ = "audio"
                 Else
-                    If vr Then
+                    If VideoRows Then
                         Typ = "video"
                     Else
                         Typ = "general"
@@ -274,11 +273,10 @@ Namespace DataInformation
                 If md Is Nothing Then
                     md = New CustomMediaInfoDLL
                 End If
-                Dim h As String
                 If (Not md Is Nothing) And md.IsOpened Then
 
                     md.Option_("Internet", "NO") 'Don't connect to internet
-                    h = md.Option_("Info_Version", "0.7.44.0;Ixvonix Software;")
+                    md.Option_("Info_Version", "0.7.44.0;Ixvonix Software;")
                     Return True
                 Else
                     ' Not kept, so the next call tries to load the library again.
@@ -415,8 +413,7 @@ MciRoute:
             mi = New MCI.MCIMediaInfo
             ' A new GUID gives each MCI session its own alias, so it cannot clash with another
             ' open alias.
-            Dim g As System.Guid = System.Guid.NewGuid()
-            alias2 = g.ToString()
+            alias2 = System.Guid.NewGuid().ToString()
             If mi.OpenAudio(alias2, AudioFilePath) = True Then
                 mi.GetAudioInfo(alias2, AudioFilePath)
                 mi.ClosePlaybackAlias(alias2)
