@@ -136,8 +136,8 @@ Public Class MP3
         Dim MpegHead(2) As Byte
         Dim FHeader(3) As Byte
         Dim Found As Integer
-        Dim FrameB(3) As Byte
-        Dim FramB(3) As Byte
+        Dim FlagsB(3) As Byte
+        Dim FrameCountB(3) As Byte
         Dim LengthB(3) As Byte
         Dim Quality(3) As Byte
         Dim objBitArray As BitArray
@@ -229,8 +229,8 @@ Public Class MP3
                 ' The fields are big-endian. Reversing them lets BitConverter read them on a
                 ' little-endian machine, so 00 00 01 00 reads as 256.
                 For iCount = 3 To 0 Step -1
-                    FrameB(3 - iCount) = XingData(iCount)
-                    FramB(3 - iCount) = XingData(4 + iCount)
+                    FlagsB(3 - iCount) = XingData(iCount)
+                    FrameCountB(3 - iCount) = XingData(4 + iCount)
                     LengthB(3 - iCount) = XingData(8 + iCount)
                     Quality(3 - iCount) = XingData(112 + iCount)
                 Next
@@ -240,9 +240,9 @@ Public Class MP3
                     Klatka(iCount) = XingData(12 + iCount)
                 Next
 
-                m_objXingHeader.Flags = BitConverter.ToInt32(FrameB, 0)
+                m_objXingHeader.Flags = BitConverter.ToInt32(FlagsB, 0)
                 m_objXingHeader.FileLenght = BitConverter.ToInt32(LengthB, 0)
-                m_objXingHeader.FrameCount = BitConverter.ToInt32(FramB, 0)
+                m_objXingHeader.FrameCount = BitConverter.ToInt32(FrameCountB, 0)
 
                 m_objXingHeader.TOC = Klatka
                 m_objXingHeader.Quality = BitConverter.ToInt32(Quality, 0)
@@ -362,10 +362,10 @@ Public Class MP3
 
         On Error Resume Next
         Dim fs As New System.IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
-        Dim zzr As New System.IO.BinaryReader(fs)
+        Dim Reader As New System.IO.BinaryReader(fs)
 
         fs.Seek(-128, IO.SeekOrigin.End)
-        Byty = zzr.ReadBytes(3)
+        Byty = Reader.ReadBytes(3)
         Tempstring = CvtByteToString
         IDTagger.TAGData = Nothing
 
@@ -376,23 +376,23 @@ Public Class MP3
             ReDim IDTagger.TAGData(TAGNamesMP3.Length)
 
             ' Title comes first in the tag but goes to index 1 to match TAGNamesMP3.
-            Byty = zzr.ReadBytes(30)
+            Byty = Reader.ReadBytes(30)
             Tempstring = CvtByteToString().Replace(vbNullChar, "")
             IDTagger.TAGData(1) = Tempstring.Trim
 
-            Byty = zzr.ReadBytes(30)
+            Byty = Reader.ReadBytes(30)
             Tempstring = CvtByteToString().Replace(vbNullChar, "")
             IDTagger.TAGData(0) = Tempstring.Trim
 
-            Byty = zzr.ReadBytes(30)
+            Byty = Reader.ReadBytes(30)
             Tempstring = CvtByteToString().Replace(vbNullChar, "")
             IDTagger.TAGData(2) = Tempstring.Trim
 
-            Byty = zzr.ReadBytes(4)
+            Byty = Reader.ReadBytes(4)
             Tempstring = CvtByteToString().Replace(vbNullChar, "")
             IDTagger.TAGData(3) = Tempstring.Trim
 
-            Byty = zzr.ReadBytes(30)
+            Byty = Reader.ReadBytes(30)
             ' A zero at byte 28 followed by a nonzero byte 29 marks ID3v1.1. Byte 29 is then the
             ' track, and the comment is 28 bytes long.
             If Byty(28) = 0 And Byty(29) <> 0 Then
@@ -408,7 +408,7 @@ Public Class MP3
 
             IDTagger.TAGData(5) = Tempstring.Trim
             ' Genre is stored as its byte value, not as a name.
-            IDTagger.TAGData(4) = zzr.ReadByte
+            IDTagger.TAGData(4) = Reader.ReadByte
 
         Else
 
@@ -416,7 +416,7 @@ Public Class MP3
 
         End If
 
-        zzr.Close()
+        Reader.Close()
         fs.Close()
 
     End Sub
@@ -428,11 +428,11 @@ Public Class MP3
     Public Sub SetID3v1Tag(ByVal FileName As String)
         ' Using closes the file also when a step fails, such as the seek in a file under 128 bytes.
         Using fs As New System.IO.FileStream(FileName, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
-            Dim zzr As New System.IO.BinaryReader(fs)
+            Dim Reader As New System.IO.BinaryReader(fs)
 
             fs.Seek(-128, IO.SeekOrigin.End)
 
-            Byty = zzr.ReadBytes(3)
+            Byty = Reader.ReadBytes(3)
             Tempstring = CvtByteToString()
             If Tempstring.ToUpper = "TAG" Then
                 ' Steps back over the 3 marker bytes just read, so the write replaces them.
@@ -440,11 +440,11 @@ Public Class MP3
             Else
                 fs.Seek(0, IO.SeekOrigin.End)
             End If
-            Dim zzw As New System.IO.BinaryWriter(fs)
-            zzw.Write(ID3v1Bytes())
-            zzw.Flush()
-            zzw.Close()
-            zzr.Close()
+            Dim Writer As New System.IO.BinaryWriter(fs)
+            Writer.Write(ID3v1Bytes())
+            Writer.Flush()
+            Writer.Close()
+            Reader.Close()
         End Using
     End Sub
 

@@ -275,7 +275,7 @@ Public Class WAV
             Dim Ret As String
             B = RIFFfile.ReadByte
             Dim UNICODE As Boolean
-            Dim Unicode_type As Boolean
+            Dim BigEndian As Boolean
             Ret = ""
             I -= 1
             If B = 0 Then
@@ -287,9 +287,9 @@ Public Class WAV
                 ' Only the second order-mark byte decides which byte of each pair is treated as
                 ' the high byte: FE FF is big-endian, FF FE little-endian.
                 If B = &HFF Then
-                    Unicode_type = True
+                    BigEndian = True
                 Else
-                    Unicode_type = False
+                    BigEndian = False
                 End If
                 I -= 2
             End If
@@ -306,8 +306,8 @@ Public Class WAV
                     Dim BS As Byte
                     BS = RIFFfile.ReadByte
                     I -= 1
-                    If Unicode_type Then
-                        ' With Unicode_type set, bytes 00 41 give 0*256 + 65, which is "A".
+                    If BigEndian Then
+                        ' Big-endian: bytes 00 41 give 0*256 + 65, which is "A".
                         SB.Append(ChrW(B * 256 + BS))
                     Else
                         SB.Append(ChrW(B + BS * 256))
