@@ -85,30 +85,28 @@ Public Class FLVHeaderReader
         On Error Resume Next
 
         Dim br As BinaryReader
-        Dim ErrorMSG As String = ""
+        Dim HeaderText As String = ""
         Dim signature As Byte()
-
-        Dim SuspendTime As DateTime = DateTime.MinValue
 
         Dim FS As FileStream
         FS = New FileStream(FileToCheck, FileMode.Open, FileAccess.Read)
 
-        Dim bTest As Byte()
+        Dim HeaderBytes As Byte()
         Dim readCount As Integer
         readCount = 1024
         If (FS.Length < readCount) Then readCount = FS.Length
 
         ' ReDim takes an upper bound, so the buffer holds readCount + 1 bytes and the last one
         ' stays 0.
-        ReDim bTest(readCount)
-        FS.Read(bTest, 0, readCount)
+        ReDim HeaderBytes(readCount)
+        FS.Read(HeaderBytes, 0, readCount)
         Dim myMemStream As System.IO.MemoryStream
-        myMemStream = New MemoryStream(bTest)
+        myMemStream = New MemoryStream(HeaderBytes)
         br = New BinaryReader(myMemStream)
         br.BaseStream.Position = 0
 
         ' One char per byte, so IndexOf results below are byte offsets into the buffer.
-        ErrorMSG = ByteArrayToString(bTest)
+        HeaderText = ByteArrayToString(HeaderBytes)
 
         ' Read the signature-u.
         signature = br.ReadBytes(3)
@@ -136,23 +134,23 @@ Public Class FLVHeaderReader
         End If
         ' Skips the name and its one-byte AMF type marker to reach the 8-byte double. For
         ' "duration" that is 8 + 1 = 9; for "videodatarate" it is 13 + 1 = 14.
-        br.BaseStream.Position = ErrorMSG.IndexOf("duration") + 9
+        br.BaseStream.Position = HeaderText.IndexOf("duration") + 9
         m_duration = getNextDouble(br.BaseStream)
 
-        br.BaseStream.Position = ErrorMSG.IndexOf("width") + 6
+        br.BaseStream.Position = HeaderText.IndexOf("width") + 6
         ' The Double is rounded to Integer on assignment.
         m_frameWidth = getNextDouble(br.BaseStream)
 
-        br.BaseStream.Position = ErrorMSG.IndexOf("height") + 7
+        br.BaseStream.Position = HeaderText.IndexOf("height") + 7
         m_frameHeight = getNextDouble(br.BaseStream)
 
-        br.BaseStream.Position = ErrorMSG.IndexOf("videodatarate") + 14
+        br.BaseStream.Position = HeaderText.IndexOf("videodatarate") + 14
         m_videoRate = getNextDouble(br.BaseStream)
 
-        br.BaseStream.Position = ErrorMSG.IndexOf("audiodatarate") + 14
+        br.BaseStream.Position = HeaderText.IndexOf("audiodatarate") + 14
         m_audioRate = getNextDouble(br.BaseStream)
 
-        br.BaseStream.Position = ErrorMSG.IndexOf("framerate") + 10
+        br.BaseStream.Position = HeaderText.IndexOf("framerate") + 10
         m_frameRate = getNextDouble(br.BaseStream)
 
         ' If either dimension is missing or zero, both fall back to 320x240.
@@ -171,7 +169,7 @@ Public Class FLVHeaderReader
     Private Function getNextDouble(ByVal fileStream As Stream) As Double
         Dim eightBytes As Byte() = New Byte(7) {}
 
-        Dim bRead As Integer = fileStream.Read(eightBytes, 0, 8)
+        fileStream.Read(eightBytes, 0, 8)
         Reverse(eightBytes)
 
         Return ToDouble(eightBytes, 0)

@@ -80,10 +80,10 @@ Public Class Flash
             On Error Resume Next
             ' 8.8 fixed point: the low byte comes first and counts 256ths, the second byte is the
             ' whole-number part, so 00 18 gives 24 and F8 1D gives 29.97.
-            Dim fixed_point_number As Byte = GetNextByte()
-            Dim fixed_point_6bit_number As Byte = GetNextByte()
+            Dim fraction_number As Byte = GetNextByte()
+            Dim whole_number As Byte = GetNextByte()
 
-            DataInformation.MediaInformation.VID.FrameRate = (fixed_point_6bit_number + (fixed_point_number / 256))
+            DataInformation.MediaInformation.VID.FrameRate = (whole_number + (fraction_number / 256))
 
         End Sub
 
@@ -172,12 +172,12 @@ Public Class Flash
         Dim sRet As Boolean
 
         If LCase(Path.GetExtension(vPath)) = ".swf" Then
-            Dim sWeet As New SWFMetaDataReader
-            sRet = sWeet.GetHeaderData(vPath)
+            Dim SWF As New SWFMetaDataReader
+            sRet = SWF.GetHeaderData(vPath)
 
         Else
-            Dim flvR As New FLVMetaDataReader
-            sRet = flvR.GetHeaderData(vPath)
+            Dim FLV As New FLVMetaDataReader
+            sRet = FLV.GetHeaderData(vPath)
         End If
 
 
