@@ -276,8 +276,7 @@ Public Class MCI
                 iReturn = mciSendString("status " & Jako & " ready", sReturn, 128, 0)
                 ' CBool accepts "true" or "false" text. There is no On Error here, so any other
                 ' reply throws. The reply ends at its NUL; the buffer's old contents follow.
-                Dim mReady As Boolean = CBool(Trim(sReturn.Split(Chr(0))(0)))
-                Return mReady
+                Return CBool(Trim(sReturn.Split(Chr(0))(0)))
             End Get
         End Property
         Public Property SetPlayerBalance As Integer

@@ -261,12 +261,12 @@ Public Class LyricsCovers
         Dim I As Integer
         Dim FoundOK As Boolean
         Dim TagM, TxtFile, LyrcFromBracket As String
-        Dim InnerRegex As String = System.IO.Path.GetFileNameWithoutExtension(TheFile)
+        Dim FileTitle As String = System.IO.Path.GetFileNameWithoutExtension(TheFile)
         Dim Expression1 As String = "(" 'CDNbr Add Multiple supoort (Between "(" and ")" chars)
         Dim Expression2 As String = ")"
         ' The bracketed part is cut from the title before the search and kept for Tag matching.
         ' For example, "Song (live).mp3" searches "Song" and keeps "(live)".
-        LyrcFromBracket = ValraBex.DataRoutines.BetweenCharsIncluded(InnerRegex, Expression1, Expression2)
+        LyrcFromBracket = ValraBex.DataRoutines.BetweenCharsIncluded(FileTitle, Expression1, Expression2)
         TxtFile = System.IO.Path.GetFileNameWithoutExtension(TheFile)
         If LyrcFromBracket > "" Then TxtFile = Trim(TxtFile.Replace(LyrcFromBracket, ""))
         Dim SQLPrg As String = "Select * from Songs WHERE " & ValraBex.DB.ValidSelectStatement("Title", TxtFile)

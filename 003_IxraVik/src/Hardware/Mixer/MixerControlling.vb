@@ -148,7 +148,7 @@ Public Class MixerControlling
         On Error Resume Next
         ' A zero handle is taken by winmm as device identifier 0. The return code is not checked.
         Dim Volume As UInteger
-        Dim result As Integer = waveOutGetVolume(IntPtr.Zero, Volume)
+        waveOutGetVolume(IntPtr.Zero, Volume)
         ' Only the low word, the left channel, is returned, in the range 0 to 65535. For
         ' &HC0004000 this gives &H4000 (16384).
         Return Volume And &HFFFF
@@ -157,12 +157,11 @@ Public Class MixerControlling
     Public Shared Sub SetVolume(ByVal Level As Integer, Optional ByVal ForMute As Boolean = False)
         On Error Resume Next
         Dim NewVolume As UInteger
-        Dim result As Integer
 
         ' Level is copied into both halves: the low word sets the left channel and the high word
         ' the right. Level &H4000 gives &H40004000.
         NewVolume = CUInt(Level And &HFFFF) Or (CUInt(Level And &HFFFF) << 16)
-        result = waveOutSetVolume(IntPtr.Zero, NewVolume)
+        waveOutSetVolume(IntPtr.Zero, NewVolume)
 
         ' A mute writes 0 to the device but keeps the stored level, so SetMute(False) can restore
         ' it.
