@@ -112,7 +112,7 @@ Public Class ScannerCD
         query = querySplit(0)
         Czasy = querySplit(1)
         Dim fdb As New FreedbHelper()
-        Dim x As String
+        Dim ReplyCode As String
         Dim result As QueryResultCollection
         fdb.UserName = "test"
         fdb.Hostname = "abc.company"
@@ -120,22 +120,22 @@ Public Class ScannerCD
         fdb.Version = "1.0"
         Dim res As QueryResult = New QueryResult("")
         result = New QueryResultCollection()
-        x = fdb.Query(query, res, result)
+        ReplyCode = fdb.Query(query, res, result)
         ' 210 and 211 return a list, and the first entry is taken; 200 leaves the single match in
         ' res.
-        If x = "210" OrElse x = "211" Then
+        If ReplyCode = "210" OrElse ReplyCode = "211" Then
             res = result(0)
-        ElseIf x <> "200" Then
+        ElseIf ReplyCode <> "200" Then
             RaiseMyEvent(9, 11, 28, 0, 0, "", "", "", "", 0, 0) : e.Cancel = True : Exit Sub
         End If
 
         Dim read As StringCollection
         read = New StringCollection()
         cdEntry = New CDEntry(read)
-        x = fdb.Read(res, cdEntry)
+        ReplyCode = fdb.Read(res, cdEntry)
 
         ' Any read code other than 210 cancels, so RunWorkerCompleted never reads a partial entry.
-        If x <> "210" Then
+        If ReplyCode <> "210" Then
             RaiseMyEvent(9, 11, 28, 0, 0, "", "", "", "", 0, 0) : e.Cancel = True : Exit Sub
         End If
 
